@@ -1,13 +1,13 @@
 Option Strict Off
 Option Explicit On
 
-Imports MailEnable.Installation.modRegistry
-Imports MailEnable.Installation.modLogging
-Imports MailEnable.Installation.modLogin
-Imports MailEnable.Installation.modIISLibrary
-Imports MailEnable.Installation.modMain
-Imports MailEnable.Installation.modAuto
-Imports MailEnable.Installation.modPatch
+Imports CylaTia.Installation.modRegistry
+Imports CylaTia.Installation.modLogging
+Imports CylaTia.Installation.modLogin
+Imports CylaTia.Installation.modIISLibrary
+Imports CylaTia.Installation.modMain
+Imports CylaTia.Installation.modAuto
+Imports CylaTia.Installation.modPatch
 
 ''' <summary>
 ''' Main dialog. The user picks one repair step from lstActions and runs it with Execute. The step
@@ -75,22 +75,22 @@ Friend Class frmMain
 
             If IIS_UsesAppPools() Then
                 'Ensure that app pools exist
-                strAppname = "MailEnableAppPool"
+                strAppname = "CylaTiaAppPool"
                 If AppPoolExists(strAppname) = False Then
                     ' A missing pool is created with the IME_ADMIN identity. An existing one only
                     ' has its identity reset, so its other settings are kept.
-                    CreateNewAppPool("MailEnableAppPool", "IME_ADMIN", GetProxyPassword(""), "")
+                    CreateNewAppPool("CylaTiaAppPool", "IME_ADMIN", GetProxyPassword(""), "")
                 Else
-                    SetAppPoolIdentity("MailEnableAppPool", "IME_ADMIN", GetProxyPassword(""))
+                    SetAppPoolIdentity("CylaTiaAppPool", "IME_ADMIN", GetProxyPassword(""))
                 End If
             End If
             If IIS_UsesAppPools() Then
 
-                strPoolName = "MailEnableEASPool"
+                strPoolName = gcAppPool_EAS
                 If AppPoolExists(strPoolName) = False Then
-                    CreateNewAppPool("MailEnableEASPool", "IME_ADMIN", GetProxyPassword(""), "")
+                    CreateNewAppPool(gcAppPool_EAS, "IME_ADMIN", GetProxyPassword(""), "")
                 Else
-                    SetAppPoolIdentity("MailEnableEASPool", "IME_ADMIN", GetProxyPassword(""))
+                    SetAppPoolIdentity(gcAppPool_EAS, "IME_ADMIN", GetProxyPassword(""))
                 End If
             End If
 
@@ -99,12 +99,12 @@ Friend Class frmMain
                 InstallWebMail(False, bDebug, strInput, True, False, "")
                 InstallWebAdmin(False, "", bDebug, strInput, True, False, "")
 
-                ' Mobile runs in MailEnableAppPool and protocols in MailEnableEASPool, the two
+                ' Mobile runs in CylaTiaAppPool and protocols in the EAS pool, the two
                 ' pools ensured above.
                 If MobileInstalled() Then
                     LogActivity(0, "Mobile web mail is installed, so configuring under IIS")
                     'This web app doesn't do any configuration, so send any password
-                    InstallWebApp("webmobile", "", bDebug, strInput, True, False, False, "", "MailEnableAppPool")
+                    InstallWebApp("webmobile", "", bDebug, strInput, True, False, False, "", "CylaTiaAppPool")
 
                 End If
 
@@ -112,7 +112,7 @@ Friend Class frmMain
                     LogActivity(0, "Protocol Router is installed, so configuring under IIS")
 
                     'This web app doesn't do any configuration, so send any password
-                    InstallWebApp("protocols", "", bDebug, strInput, True, False, False, "", "MailEnableEASPool")
+                    InstallWebApp("protocols", "", bDebug, strInput, True, False, False, "", gcAppPool_EAS)
                     ConfigureProtocolPlatform()
                 End If
 
@@ -224,7 +224,7 @@ Friend Class frmMain
                 ' An empty "Service Policy" value means the strict policy is not applied. Applying
                 ' it needs a new IME_SYSTEM password. The other branch matches the "Remove" entry
                 ' and calls HardenServer with an empty password and no prompt.
-                If Trim(GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Security", "Service Policy", 0)) = "" Then
+                If Trim(GetRegistryString("SOFTWARE\CylaTia\CylaTia\Security", "Service Policy", 0)) = "" Then
 
                     ' Declining here, or giving an empty password, leaves the policy unchanged
                     ' without a message.
@@ -277,16 +277,16 @@ Friend Class frmMain
                 If IIS_6_Installed() Then
                     System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
 
-                    If AppPoolExists("MailEnableAppPool") = False Then
-                        CreateNewAppPool("MailEnableAppPool", "IME_ADMIN", GetProxyPassword(""), "")
+                    If AppPoolExists("CylaTiaAppPool") = False Then
+                        CreateNewAppPool("CylaTiaAppPool", "IME_ADMIN", GetProxyPassword(""), "")
                     Else
-                        SetAppPoolIdentity("MailEnableAppPool", "IME_ADMIN", GetProxyPassword(""))
+                        SetAppPoolIdentity("CylaTiaAppPool", "IME_ADMIN", GetProxyPassword(""))
                     End If
 
-                    If AppPoolExists("MailEnableEASPool") = False Then
-                        CreateNewAppPool("MailEnableEASPool", "IME_ADMIN", GetProxyPassword(""), "")
+                    If AppPoolExists(gcAppPool_EAS) = False Then
+                        CreateNewAppPool(gcAppPool_EAS, "IME_ADMIN", GetProxyPassword(""), "")
                     Else
-                        SetAppPoolIdentity("MailEnableEASPool", "IME_ADMIN", GetProxyPassword(""))
+                        SetAppPoolIdentity(gcAppPool_EAS, "IME_ADMIN", GetProxyPassword(""))
                     End If
 
                     System.Windows.Forms.Cursor.Current = Cursors.Default
@@ -373,7 +373,7 @@ Friend Class frmMain
 
         ' Exactly one of the two policy entries is added, so index 5 is always
         ' ToggleServerSecurityPolicy, whichever text is shown.
-        If Trim(GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Security", "Service Policy", 0)) <> "" Then
+        If Trim(GetRegistryString("SOFTWARE\CylaTia\CylaTia\Security", "Service Policy", 0)) <> "" Then
             Me.lstActions.Items.Add("10. Remove Strict Server Security Policy")
         Else
             Me.lstActions.Items.Add("11. Apply Strict Server Security Policy (Advanced Configuration Only)")

@@ -1,4 +1,4 @@
-Imports MailEnable.Installation
+Imports CylaTia.Installation
 
 ''' <summary>
 ''' Every member except TerminateActivity does nothing when CommandLineIsEmpty returns True.

@@ -1,21 +1,9 @@
-Imports MailEnable.Installation
+Imports CylaTia.Installation
 #If Not win32 Then
-Imports MailEnable.Administration.Web.Servers
+Imports CylaTia.Administration.Web.Servers
 Imports System.Runtime.InteropServices
 #End If
 Partial Public Module modInstall
-
-   Public bDebug As Boolean
-
-   Public Const gcs_NETServiceAccount As String = "IME_ADMIN"
-   Public gCurrentWebSiteIdentifier As String
-   Public gNetWebmail As Integer
-   Public glngVDConfig As Integer
-
-   Public Const gcs_NetWebMobile As String = "MEMobile"
-   Public Const gcs_NetProtocol As String = "MEProtocols"
-   Public Const gcs_Autodiscover As String = "autodiscover" '// used to match all versions of Autodiscover site + virtual directory, such as autodiscover, autodiscover-s.
-   Public Const gcs_ActiveSync As String = "Microsoft-Server-ActiveSync"
 
    Public Sub DoWebmail()
 
@@ -24,7 +12,7 @@ Partial Public Module modInstall
 
             ' The identifier is read and the virtual directory removed inside one Try, so any
             ' failure here leaves the stored SiteId in place.
-            gCurrentWebSiteIdentifier = modRegistry.GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Services\WebMail", "SiteId", 0)
+            gCurrentWebSiteIdentifier = modRegistry.GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\WebMail", "SiteId", 0)
             If WebSiteIdentifierIsSet(gCurrentWebSiteIdentifier) = False Then
                Try
                   Using WebServerManager As IWebServerManager = GetWebServerManagerFactory.InstantiateManager
@@ -40,7 +28,7 @@ Partial Public Module modInstall
 
             RemoveWebDirectory(gCurrentWebSiteIdentifier, "MEWebMail")
             ' The SiteId is deleted only after the removal call returns without throwing.
-            modRegistry.DeleteRegistryValue("SOFTWARE\Mail Enable\Mail Enable\Services\WebMail", "SiteId", 0)
+            modRegistry.DeleteRegistryValue("SOFTWARE\CylaTia\CylaTia\Services\WebMail", "SiteId", 0)
 
          Catch ex As Exception
          End Try
@@ -154,11 +142,11 @@ Partial Public Module modInstall
    Private Sub ConfigureEvaluationPeriod(Optional ByVal ForceResetEval As Boolean = False)
 
       ' Add configuration for evaluation period
-      If Len(modRegistry.GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Registration", "Install Key", 0)) <= 0 Or ForceResetEval = True Then
+      If Len(modRegistry.GetRegistryString("SOFTWARE\CylaTia\CylaTia\Registration", "Install Key", 0)) <= 0 Or ForceResetEval = True Then
          ' The value is written as "RAW:" plus the seconds, for example "RAW:1700000000". An
          ' existing key is kept unless ForceResetEval is set, so a reinstall does not restart the
          ' period.
-         modRegistry.SetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Registration", "Install Key", "RAW:" & CStr(GetSecondsSinceEpoc()), 1)
+         modRegistry.SetRegistryString("SOFTWARE\CylaTia\CylaTia\Registration", "Install Key", "RAW:" & CStr(GetSecondsSinceEpoc()), 1)
       End If
 
       ConfigureInstance()
@@ -166,10 +154,10 @@ Partial Public Module modInstall
    End Sub
    Private Sub ConfigureInstance()
 
-      If Len(modRegistry.GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Registration", "Identity", 0)) <= 0 Then
+      If Len(modRegistry.GetRegistryString("SOFTWARE\CylaTia\CylaTia\Registration", "Identity", 0)) <= 0 Then
          ' The identity is a 36-character hyphenated GUID. It is created once and never replaced
          ' by this code.
-         modRegistry.SetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Registration", "Identity", System.Guid.NewGuid().ToString("D"), 1)
+         modRegistry.SetRegistryString("SOFTWARE\CylaTia\CylaTia\Registration", "Identity", System.Guid.NewGuid().ToString("D"), 1)
       End If
 
    End Sub
@@ -187,7 +175,7 @@ Partial Public Module modInstall
    ''' <param name="NETVersion">The version of .NET</param>
    ''' <param name="AppPoolName">The name of the app pool to operate against</param>
    ''' <remarks></remarks>
-   Public Sub InstallWebApp(ByVal WebApp As String, ByVal InstallAction As String, ByVal bDebug As Boolean, ByVal InstallPassword As String, ByVal bForcePermissionReset As Boolean, ByVal bAllowVirtualDirectoryOption As Boolean, Optional ByVal InstallLegacy As Boolean = True, Optional ByVal NETVersion As String = "", Optional ByVal AppPoolName As String = "MailEnableAppPool")
+   Public Sub InstallWebApp(ByVal WebApp As String, ByVal InstallAction As String, ByVal bDebug As Boolean, ByVal InstallPassword As String, ByVal bForcePermissionReset As Boolean, ByVal bAllowVirtualDirectoryOption As Boolean, Optional ByVal InstallLegacy As Boolean = True, Optional ByVal NETVersion As String = "", Optional ByVal AppPoolName As String = "CylaTiaAppPool")
 
       If ConfigurableWebServerIsAvailable() = False Then
          Exit Sub
@@ -255,17 +243,17 @@ Partial Public Module modInstall
          End If
 
          '\ Get web site, if any
-         gCurrentWebSiteIdentifier = modRegistry.GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Services\" & appData.Name, "SiteId", 0)
+         gCurrentWebSiteIdentifier = modRegistry.GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\" & appData.Name, "SiteId", 0)
 
          If bAllowVirtualDirectoryOption = True Then
 
             ' \ Virtual Directory
-            If RegistryKeyValueExists("SOFTWARE\Mail Enable\Mail Enable\Services\" & appData.Name, "Virtual Directory", 4, 0) = False Then
+            If RegistryKeyValueExists("SOFTWARE\CylaTia\CylaTia\Services\" & appData.Name, "Virtual Directory", 4, 0) = False Then
                ' \ Default - VD on for server
                glngVDConfig = 1
             Else
                ' When no value was ever recorded, the virtual directory defaults to on.
-               glngVDConfig = modRegistry.GetRegistryLong("SOFTWARE\Mail Enable\Mail Enable\Services\" & appData.Name, "Virtual Directory", 0)
+               glngVDConfig = modRegistry.GetRegistryLong("SOFTWARE\CylaTia\CylaTia\Services\" & appData.Name, "Virtual Directory", 0)
             End If
 
             If bSilentInstall Then
@@ -282,19 +270,19 @@ Partial Public Module modInstall
             Else
                Try
                   ' \ Grab if required
-                  gCurrentWebSiteIdentifier = modRegistry.GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Services\" & appData.Name, "SiteId", 0)
+                  gCurrentWebSiteIdentifier = modRegistry.GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\" & appData.Name, "SiteId", 0)
 
                   ' Or evaluates all three tests. The dialog appears if the SiteId is missing, the
                   ' site no longer exists, or the Virtual Directory choice was never recorded.
                   If WebSiteIdentifierIsSet(gCurrentWebSiteIdentifier) = False _
                        Or WebSiteExists(gCurrentWebSiteIdentifier) = False _
-                       Or RegistryKeyValueExists("SOFTWARE\Mail Enable\Mail Enable\Services\" & appData.Name, "Virtual Directory", 4, 0) = False Then
+                       Or RegistryKeyValueExists("SOFTWARE\CylaTia\CylaTia\Services\" & appData.Name, "Virtual Directory", 4, 0) = False Then
 
                      frmSelectWeb.Text = "Select " & appData.Name & " Web Root"
                      frmSelectWeb.chkConfigureVD.Text = "Configure " & appData.Name & " as an IIS Virtual Directory"
                      frmSelectWeb.lblWebApplication.Text = appData.Name
                      frmSelectWeb.ShowDialog()
-                     modRegistry.SetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Services\" & appData.Name, "Virtual Directory", CStr(glngVDConfig), 4)
+                     modRegistry.SetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\" & appData.Name, "Virtual Directory", CStr(glngVDConfig), 4)
                   End If
 
                Catch ex As Exception
@@ -340,7 +328,7 @@ Partial Public Module modInstall
 
          If bDebug Then
             LogActivity(0, "ProgIDs in Mail Enable COM package")
-            ShowDLLsInPackage("Mail Enable")
+            ShowDLLsInPackage("CylaTia")
          End If
 
          ApplicationDir = GetApplicationDirectory("")
@@ -509,7 +497,7 @@ Partial Public Module modInstall
          LogActivity(0, "Updating registry")
          ' SiteId is saved last, so a run that fails earlier keeps the previous value. The next
          ' interactive run then prompts again if that value is missing.
-         rValue = UpdateKey(HKEY_LOCAL_MACHINE, "SOFTWARE\Mail Enable\Mail Enable\Services\" & appData.Name, "SiteId", gCurrentWebSiteIdentifier, 1, 0)
+         rValue = UpdateKey(HKEY_LOCAL_MACHINE, "SOFTWARE\CylaTia\CylaTia\Services\" & appData.Name, "SiteId", gCurrentWebSiteIdentifier, 1, 0)
 
          LogActivity(0, "END INSTALLATION - " & UCase(appData.Name))
          If bSilentInstall = False Then

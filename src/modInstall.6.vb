@@ -3,12 +3,12 @@ Option Explicit On
 
 Imports Microsoft.Win32
 Imports System.Diagnostics
-Imports MailEnable.Installation
-Imports MailEnable.Installation.modRegistry
-Imports MailEnable.Installation.Constants
-Imports MailEnable.Installation.modConfig
-Imports MailEnable.Administration.Web.Servers
-Imports MailEnable.Installation.modLogging
+Imports CylaTia.Installation
+Imports CylaTia.Installation.modRegistry
+Imports CylaTia.Installation.Constants
+Imports CylaTia.Installation.modConfig
+Imports CylaTia.Administration.Web.Servers
+Imports CylaTia.Installation.modLogging
 Imports System.IO
 Imports System.Security
 Imports System.Security.AccessControl
@@ -42,7 +42,7 @@ Partial Public Module modInstall
         LogActivity(0, "BEGIN INSTALLATION - LOCKDOWN")
         LogActivity(0, "Agent: .Net Installer")
 
-        ServicePolicy = GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Security", "Service Policy", 0)
+        ServicePolicy = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Security", "Service Policy", 0)
 
         Dim DataDirectoryInfo As DirectoryInfo
         Dim bClusterConfigured As Boolean
@@ -115,7 +115,7 @@ Partial Public Module modInstall
 
             ' On failure the function exits before the policy becomes Hard, so the services keep
             ' their current account.
-            If SetRegistryAccess(OwnerAccount, "", "SOFTWARE\Mail Enable\Mail Enable", "/full") <> 1 Then
+            If SetRegistryAccess(OwnerAccount, "", "SOFTWARE\CylaTia\CylaTia", "/full") <> 1 Then
                 HideActivity()
                 MsgBox("Warning: Unable to configure registry access permissions. MailEnable services may have issues accessing the registry. You should undo/soften the server and resolve this issue")
                 LogActivity(0, "END INSTALLATION - LOCKDOWN")
@@ -132,7 +132,7 @@ Partial Public Module modInstall
             ' Clears the stored Service Policy and switches services to OwnerAccount with an empty
             ' password, leaving out the listed services. It then exits before any folder or
             ' registry permission change.
-            SetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Security", "Service Policy", "", 1)
+            SetRegistryString("SOFTWARE\CylaTia\CylaTia\Security", "Service Policy", "", 1)
             ChangeUsernameofServicesWithExclusion(OwnerAccount, "", "MEMTAS,MELCS,MEPOPCS,MEPTRCS,MEPOCS,MESMSCS,MERADMS")
             LogActivity(0, "END INSTALLATION - LOCKDOWN")
             SetLogFileName("")
@@ -173,43 +173,43 @@ Partial Public Module modInstall
                 End If
 
                 ' set SMTP logging permissions
-                WC3WebDirectory = GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Connectors\SMTP", "Activity Log Directory", 0)
+                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Connectors\SMTP", "Activity Log Directory", 0)
                 GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
-                WC3WebDirectory = GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Connectors\SMTP", "Debug Log File Directory", 0)
+                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Connectors\SMTP", "Debug Log File Directory", 0)
                 GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
-                WC3WebDirectory = GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Connectors\SMTP", "W3C Logging Directory", 0)
+                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Connectors\SMTP", "W3C Logging Directory", 0)
                 GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
                 ' set HTTPMail logging permissions
-                WC3WebDirectory = GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Services\HTTPMail", "Activity Log Directory", 0)
+                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\HTTPMail", "Activity Log Directory", 0)
                 GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
-                WC3WebDirectory = GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Services\HTTPMail", "Debug Log File Directory", 0)
+                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\HTTPMail", "Debug Log File Directory", 0)
                 GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
-                WC3WebDirectory = GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Services\HTTPMail", "W3C Logging Directory", 0)
+                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\HTTPMail", "W3C Logging Directory", 0)
                 GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
                 ' set IMAP logging permissions
-                WC3WebDirectory = GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Services\IMAP", "Activity Log Directory", 0)
+                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\IMAP", "Activity Log Directory", 0)
                 GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
-                WC3WebDirectory = GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Services\IMAP", "Debug Log File Directory", 0)
+                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\IMAP", "Debug Log File Directory", 0)
                 GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
-                WC3WebDirectory = GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Services\IMAP", "W3C Logging Directory", 0)
+                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\IMAP", "W3C Logging Directory", 0)
                 GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
                 ' set POP logging permissions
-                WC3WebDirectory = GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Services\POP", "Activity Log Directory", 0)
+                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\POP", "Activity Log Directory", 0)
                 GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
-                WC3WebDirectory = GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Services\POP", "Debug Log File Directory", 0)
+                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\POP", "Debug Log File Directory", 0)
                 GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
-                WC3WebDirectory = GetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Services\POP", "W3C Logging Directory", 0)
+                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\POP", "W3C Logging Directory", 0)
                 GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
                 ShowActivity("MailEnable setup is now setting file and directory permissions on your configuration directory.", "Please Wait ...")
@@ -270,7 +270,7 @@ Partial Public Module modInstall
             ShowActivity("MailEnable setup is now setting file and directory permissions on your MailEnable BIN directory.", "Please Wait ...")
             GrantDirectoryOwnerReadAccess(GetApplicationDirectory(""), OwnerAccount, bForcePermissionReset)
 
-            windowsRoot = GetRegistryString("SOFTWARE\Mail Enable\Mail Enable", "Program Directory", 0) + "\LDAP"
+            windowsRoot = GetRegistryString("SOFTWARE\CylaTia\CylaTia", "Program Directory", 0) + "\LDAP"
             If System.IO.Directory.Exists(windowsRoot) Then
                 GrantDirectoryOwnerReadAccess(windowsRoot, OwnerAccount, bForcePermissionReset)
             End If
@@ -289,7 +289,7 @@ Partial Public Module modInstall
         ' Hard and services move to OwnerAccount only at the end, after its registry and folder
         ' rights have been applied.
         If ServicePolicyWasSoft Then
-            SetRegistryString("SOFTWARE\Mail Enable\Mail Enable\Security", "Service Policy", "Hard", 1)
+            SetRegistryString("SOFTWARE\CylaTia\CylaTia\Security", "Service Policy", "Hard", 1)
             ChangeUsernameofServicesWithExclusion(OwnerAccount, InstallPassword, "MEMTAS,MELCS,MEPOPCS,MEPTRCS,MEPOCS,MESMSCS,MERADMS")
         End If
 

@@ -162,8 +162,8 @@ Partial Public Module modInstall
 
             Try
                 ' The old .BIF copy is removed first because File.Move fails when the target
-                ' already exists. The name is upper-cased so ".TAB" matches in any case.
-                System.IO.File.Delete(Replace(UCase(strFileName), ".TAB", ".BIF"))
+                ' already exists. ".TAB" matches in any case, and the path keeps its case.
+                System.IO.File.Delete(Replace(strFileName, ".TAB", ".BIF", 1, -1, CompareMethod.Text))
             Catch ex As Exception
             End Try
 
@@ -193,7 +193,7 @@ Partial Public Module modInstall
                 FileClose(bin)
                 ' The backup is deleted only after a successful write. If the write throws, the
                 ' .BIF copy is left in place.
-                System.IO.File.Delete(Replace(UCase(strFileName), ".TAB", ".BIF"))
+                System.IO.File.Delete(Replace(strFileName, ".TAB", ".BIF", 1, -1, CompareMethod.Text))
             Catch ex As Exception
             End Try
             End
