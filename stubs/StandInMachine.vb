@@ -98,6 +98,7 @@ Public Module StandInMachine
                 End Using
             Next
         End Using
+        Global.CylaTia.Administration.Web.Servers.WebServerManagerFactory.Seed(root)
         Return root
     End Function
 
