@@ -64,7 +64,7 @@ Partial Class frmIISHostHeaders
         Me.WindowState = System.Windows.Forms.FormWindowState.Normal
         Me.Name = "frmIISHostHeaders"
         Me.CmdAdd.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
-        Me.CancelButton = Me.CmdAdd
+        Me.AcceptButton = Me.CmdAdd
         Me.CmdAdd.Text = "&Add"
         Me.CmdAdd.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.CmdAdd.Size = New System.Drawing.Size(72, 23)

@@ -8,6 +8,7 @@ Friend Class frmIISHostHeaders
 
 	Private Sub CmdAdd_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles CmdAdd.Click
         frmIISHostHeader.MEAppName = MEAppName
+        frmIISHostHeader.Port = "80"
         frmIISHostHeader.FormMode = MeeformMode.Add
 		frmIISHostHeader.ShowDialog()
         ' The list is reloaded only when the dialog reports success, so a cancelled add leaves it

@@ -69,10 +69,11 @@ Namespace Global.CylaTia.Installation
 
         ''' <summary>
         ''' The web directories of a site (every site when the identifier is empty) named by the
-        ''' alias or whose folder is the alias (InstallWebApp passes the folder, e.g. NetMobile).
+        ''' alias or whose folder is the alias (InstallWebApp passes the folder, e.g. "/NetMobile").
         ''' </summary>
         Private Function FindWebDirectories(ByVal Manager As IWebServerManager, ByVal SiteIdentifier As String, ByVal ApplicationAlias As String) As List(Of IApplication)
             Dim list As New List(Of IApplication)
+            ApplicationAlias = ApplicationAlias.TrimStart("/"c)
             For Each site As IWebSite In Manager.Sites.Values
                 If Len(Trim(SiteIdentifier)) > 0 And site.Identifier <> Trim(SiteIdentifier) Then Continue For
                 For Each application As IApplication In site.Applications
@@ -129,6 +130,7 @@ Namespace Global.CylaTia.Installation
         ''' </summary>
         Public Function FindApplications(ByVal Manager As IWebServerManager, ByVal ApplicationAlias As String, ByVal bAllSites As Boolean) As List(Of IApplication)
             Dim list As New List(Of IApplication)
+            ApplicationAlias = ApplicationAlias.TrimStart("/"c)
             For Each site As IWebSite In Manager.Sites.Values
                 If Not bAllSites AndAlso site IsNot Manager.DefaultSite Then Continue For
                 For Each application As IApplication In site.Applications
@@ -143,6 +145,7 @@ Namespace Global.CylaTia.Installation
         End Function
 
         Public Function CreateWebDirectory(ByVal SiteIdentifier As String, ByVal ApplicationAlias As String, ByVal PhysicalPath As String, ByVal bIsApplication As Boolean, ByVal AppPoolName As String) As Integer
+            ApplicationAlias = ApplicationAlias.TrimStart("/"c)
             Using manager As IWebServerManager = GetWebServerManagerFactory().InstantiateManager()
                 Dim site As IWebSite = SiteById(manager, SiteIdentifier)
                 If site Is Nothing Then
@@ -168,6 +171,7 @@ Namespace Global.CylaTia.Installation
         End Function
 
         Public Function RemoveWebDirectory(ByVal SiteIdentifier As String, ByVal ApplicationAlias As String) As Integer
+            ApplicationAlias = ApplicationAlias.TrimStart("/"c)
             Dim lngRemoved As Integer = 0
             Using manager As IWebServerManager = GetWebServerManagerFactory().InstantiateManager()
                 Dim site As IWebSite = SiteById(manager, SiteIdentifier)
