@@ -18,8 +18,8 @@ Partial Public Module modInstall
 		' Grants read access one library at a time, then widens to the Registration and config
 		' folders. Every path hangs off the two folder values read next.
 		Dim sSysdir As String
-		' Windows environment variable names are case-insensitive, so this reads the same value as
-		' "Systemdir" in DenyAccessToResources. If the variable is not set, the result is Nothing
+		' This reads the same variable as
+		' "SystemDir" in DenyAccessToResources. If the variable is not set, the result is Nothing
 		' and VB concatenation treats it as empty, so each path below starts at a bare "\", as in
 		' "\ACTIVEDS.DLL".
 		sSysdir = System.Environment.GetEnvironmentVariable("SystemDir")
@@ -94,7 +94,7 @@ Partial Public Module modInstall
 		' This reads the same variable as "SystemDir" in GrantSystemReadAccess, so both subs
 		' always resolve the same system folder. If the way that folder is found changes, change
 		' both places together.
-		sSysdir = System.Environment.GetEnvironmentVariable("Systemdir")
+		sSysdir = System.Environment.GetEnvironmentVariable("SystemDir")
 		sWindowsDIR = System.Environment.GetEnvironmentVariable("Windir")
 		ShowActivity("CylaTia setup is now explicitly denying access to system management resources.", "Please Wait ...")
 		' Every deny passes the same fixed account name and the same True flag. Adding a tool

@@ -98,6 +98,7 @@ Public Module StandInMachine
                 End Using
             Next
         End Using
+        CylaTia.StandIns.SecurityHost.Seed(root)
         Return root
     End Function
 
