@@ -98,8 +98,52 @@ Public Module StandInMachine
                 End Using
             Next
         End Using
+        SeedMaintenance(root)
         Return root
     End Function
+
+    ''' <summary>
+    ''' What the maintenance jobs act on: blocking files a crash left in the data tree, a broken
+    ''' .TAB rewrite (.BIF beside a missing and beside an empty .TAB) and a whole list with its
+    ''' .BIF, the administration components in Bin and an old registration of one that is gone,
+    ''' the web mail forms the GENERAL step deletes, and partly set antivirus/antispam settings.
+    ''' </summary>
+    Private Sub SeedMaintenance(ByVal root As String)
+        Dim product As String = ProductFolder(root)
+        Dim data As String = Path.Combine(product, "Data")
+        Dim config As String = Path.Combine(data, "Config")
+        For Each name As String In {"Postoffices\Example\MAILROOT\Admin\Inbox", "Queues\SMTP\Inbound\Messages\A1B2", "Config\AUTH"}
+            Dim file As String = Path.Combine({data}.Concat(name.Split("\"c)).ToArray())
+            Directory.CreateDirectory(Path.GetDirectoryName(file))
+            System.IO.File.WriteAllText(file & ".BLK", "locked")
+            System.IO.File.WriteAllText(file & ".MAI", "kept")
+        Next
+        System.IO.File.WriteAllText(Path.Combine(config, "POSTOFFICE.BIF"), "Example" & vbTab & "0" & vbCrLf)
+        System.IO.File.WriteAllText(Path.Combine(config, "DOMAIN.BIF"), "example.test" & vbTab & "Example" & vbCrLf)
+        System.IO.File.WriteAllText(Path.Combine(config, "DOMAIN.TAB"), "")
+        System.IO.File.WriteAllText(Path.Combine(config, "MAILBOX.BIF"), "Example" & vbTab & "Admin" & vbCrLf)
+        System.IO.File.WriteAllText(Path.Combine(config, "MAILBOX.TAB"), "Example" & vbTab & "Admin" & vbCrLf & "Example" & vbTab & "Sales" & vbCrLf)
+        Dim bin As String = Path.Combine(product, "Bin")
+        For Each name As String In {"MEAdmin.DLL", "MEAdminSMTP.DLL", "MEAdminPOP.DLL", "MEInstall.DLL"}
+            Touch(Path.Combine(bin, name))
+        Next
+        Dim forms As String = Path.Combine(bin, "NetWebMail", "Mondo", "lang", "sys", "forms")
+        For Each name As String In {"AppointmentList.xml", "AppointmentList.js", "ContactForms.xml", "Compose.xml"}
+            System.IO.File.WriteAllText(Path.Combine(forms, name), "<form/>")
+        Next
+        Using hive As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Default)
+            Using key As RegistryKey = hive.CreateSubKey(ProductKey & "\MMC\SnapIns\MEAdminLegacy.DLL")
+                key.SetValue("Path", Path.Combine(bin, "MEAdminLegacy.DLL"))
+            End Using
+            Using key As RegistryKey = hive.CreateSubKey(ProductKey & "\AntiVirus")
+                key.SetValue("Enabled", 1, RegistryValueKind.DWord)
+                key.SetValue("Infected Action", "Delete")
+            End Using
+            Using key As RegistryKey = hive.CreateSubKey(ProductKey & "\AntiSpam")
+                key.SetValue("Spam Threshold", 8, RegistryValueKind.DWord)
+            End Using
+        End Using
+    End Sub
 
     ''' <summary>
     ''' An empty placeholder file for one of Windows' or the product's binaries.

@@ -1,21 +1,85 @@
+Imports Microsoft.Win32
+
 Namespace Global.CylaTia.Installation
 
     Public Module modMain
 
+        ''' <summary>
+        ''' Each registered administration component is a sub-key (its file name) holding the
+        ''' DLL's "Path"; there is no MMC here, so these entries are the snap-in registrations.
+        ''' </summary>
+        Private Const SnapInsKey As String = ProductKey & "\MMC\SnapIns"
+
+        ''' <summary>
+        ''' Deletes the *.BLK files that a crash while changing data leaves in the data directory
+        ''' tree. Other files are left alone.
+        ''' </summary>
         Public Sub ClearBlockFiles()
-            Throw New NotImplementedException("issue 7")
+            Dim strDataDir As String = GetDataDirectory()
+            LogActivity(0, "Clearing system blocking files in " & strDataDir)
+            For Each strFile As String In System.IO.Directory.GetFiles(strDataDir, "*", System.IO.SearchOption.AllDirectories)
+                If UCase(System.IO.Path.GetExtension(strFile)) = ".BLK" Then
+                    Try
+                        System.IO.File.Delete(strFile)
+                        LogActivity(0, "Deleted blocking file " & strFile)
+                    Catch ex As Exception
+                        LogActivity(0, "Unable to delete blocking file " & strFile & ": " & ex.Message)
+                    End Try
+                End If
+            Next
         End Sub
 
+        ''' <summary>
+        ''' The MEAdmin*.DLL files of the Bin folder (any case).
+        ''' </summary>
+        Private Function GetAdminComponents() As List(Of String)
+            Dim colFiles As New List(Of String)
+            For Each strFile As String In System.IO.Directory.GetFiles(GetApplicationDirectory(""))
+                If UCase(System.IO.Path.GetFileName(strFile)) Like "MEADMIN*.DLL" Then colFiles.Add(strFile)
+            Next
+            Return colFiles
+        End Function
+
+        ''' <summary>
+        ''' Re-registers: drops the registrations whose DLL is gone, then registers the present
+        ''' ones.
+        ''' </summary>
         Public Sub MMCClean()
-            Throw New NotImplementedException("issue 7")
+            LogActivity(0, "Merging existing MMC registrations")
+            Using key As RegistryKey = Registry.LocalMachine.OpenSubKey(SnapInsKey, True)
+                If key IsNot Nothing Then
+                    For Each strName As String In key.GetSubKeyNames()
+                        Dim strPath As String
+                        Using snapIn As RegistryKey = key.OpenSubKey(strName)
+                            strPath = CStr(snapIn.GetValue("Path", ""))
+                        End Using
+                        If Not FileExists(strPath) Then
+                            key.DeleteSubKeyTree(strName, False)
+                            LogActivity(0, "Removed stale MMC registration " & strName & " (" & strPath & ")")
+                        End If
+                    Next
+                End If
+            End Using
+            MMCRegister()
         End Sub
 
         Public Sub MMCRegister()
-            Throw New NotImplementedException("issue 7")
+            LogActivity(0, "Registering administration (MMC) components in " & GetApplicationDirectory(""))
+            For Each strFile As String In GetAdminComponents()
+                UpdateKey(HKEY_LOCAL_MACHINE, SnapInsKey & "\" & System.IO.Path.GetFileName(strFile), "Path", strFile, REG_SZ, 0)
+                LogActivity(0, "Registered MMC component " & strFile)
+            Next
         End Sub
 
         Public Sub MMCRemove()
-            Throw New NotImplementedException("issue 7")
+            LogActivity(0, "Unregistering administration (MMC) components in " & GetApplicationDirectory(""))
+            Using key As RegistryKey = Registry.LocalMachine.OpenSubKey(SnapInsKey, True)
+                If key Is Nothing Then Exit Sub
+                For Each strFile As String In GetAdminComponents()
+                    key.DeleteSubKeyTree(System.IO.Path.GetFileName(strFile), False)
+                    LogActivity(0, "Unregistered MMC component " & strFile)
+                Next
+            End Using
         End Sub
 
         Public Sub RemoveCylaTia()
