@@ -9,6 +9,14 @@ Public Class MaintenanceTests
     Private Const SnapIns As String = "MMC\SnapIns"
 
     ''' <summary>
+    ''' xunit runs a shadow copy of LanreFen.exe without Stubs.exe beside it: RunProgram's mono
+    ''' finds it in the build folder through MONO_PATH.
+    ''' </summary>
+    Public Sub New()
+        Environment.SetEnvironmentVariable("MONO_PATH", Path.GetDirectoryName(New Uri(GetType(LanreFen.modInstall).Assembly.CodeBase).LocalPath))
+    End Sub
+
+    ''' <summary>
     ''' Opens the main window in-process, runs the list entry with Execute and answers each
     ''' "Operation Status" message box; returns the captions answered.
     ''' </summary>
@@ -160,6 +168,30 @@ Public Class MaintenanceTests
         Dim log As String = ReadLog()
         Assert.True(log.IndexOf("Applying patches") > log.IndexOf("BEGIN"))
         Assert.Contains("Patches applied", log)
+    End Sub
+
+    ' C10: REMOVE takes off the web directories on their stored sites, their SiteIds and both app
+    ' pools; a web directory whose SiteId is not stored (MEMobile here) stays.
+    <Fact>
+    Public Sub CommandLineRemoveTakesOffWebApplications()
+        TestMachine.Fresh()
+        For Each strAlias As String In {"MEWebMail", "MEAdmin"}
+            CreateWebDirectory("1", strAlias, ProductPath("Bin"), True, "CylaTiaAppPool")
+        Next
+        CreateNewAppPool("CylaTiaAppPool", "IME_ADMIN", "secret123", "")
+        CreateNewAppPool("CylaTiaEASPool", "IME_ADMIN", "secret123", "")
+        UpdateKey(HKEY_LOCAL_MACHINE, StandInMachine.ProductKey & "\Services\WebMail", "SiteId", "1", REG_SZ, 0)
+        UpdateKey(HKEY_LOCAL_MACHINE, StandInMachine.ProductKey & "\Services\WebAdmin", "SiteId", "1", REG_SZ, 0)
+        RunProgram("secret123", "REMOVE")
+        Dim config As String = File.ReadAllText(Path.Combine(Environment.GetEnvironmentVariable("Windir"), "System32", "inetsrv", "config", "applicationHost.config"))
+        Assert.DoesNotContain("/MEWebMail""", config)
+        Assert.DoesNotContain("/MEAdmin""", config)
+        Assert.Contains("/MEMobile""", config)
+        Assert.False(AppPoolExists("CylaTiaAppPool"))
+        Assert.False(AppPoolExists("CylaTiaEASPool"))
+        Assert.Null(ProductValue("Services\WebMail", "SiteId"))
+        Assert.Null(ProductValue("Services\WebAdmin", "SiteId"))
+        Assert.Contains("No SiteId stored for MEMobile", ReadLog())
     End Sub
 
 End Class

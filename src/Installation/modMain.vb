@@ -82,8 +82,38 @@ Namespace Global.CylaTia.Installation
             End Using
         End Sub
 
+        ''' <summary>
+        ''' The uninstall step: each web application's web directory on its stored site and its
+        ''' SiteId, then the two application pools. One failure does not stop the rest.
+        ''' </summary>
         Public Sub RemoveCylaTia()
-            Throw New NotImplementedException("issue 7")
+            Dim strKeys As String() = {ProductKey & "\Services\WebMail", ProductKey & "\Services\WebAdmin", ProductKey & "\Services\Mobile",
+                                       ProductKey & "\Services\Protocol", "SOFTWARE\Mail Enable\Stats Enable\Services\WebStats"}
+            Dim strAliases As String() = {Global.LanreFen.modInstall.gcs_NETWebMailAlias, Global.LanreFen.modInstall.gcs_NETWebAdminAlias,
+                                          Global.LanreFen.modInstall.gcs_NetWebMobile, Global.LanreFen.modInstall.gcs_NetProtocol, "MEStats"}
+            Dim strSiteId As String
+
+            LogActivity(0, "Removing CylaTia web applications")
+            For i As Integer = 0 To UBound(strKeys)
+                Try
+                    strSiteId = GetRegistryString(strKeys(i), "SiteId", 0)
+                    If Trim(strSiteId) = "" Then
+                        LogActivity(0, "No SiteId stored for " & strAliases(i) & ", nothing to remove")
+                    Else
+                        RemoveWebDirectory(strSiteId, strAliases(i))
+                        DeleteRegistryValue(strKeys(i), "SiteId", 0)
+                    End If
+                Catch ex As Exception
+                    LogActivity(0, "Unable to remove " & strAliases(i) & ": " & ex.Message)
+                End Try
+            Next
+            For Each strPool As String In {"CylaTiaAppPool", Global.LanreFen.modInstall.gcAppPool_EAS}
+                Try
+                    RemoveAppPool(strPool)
+                Catch ex As Exception
+                    LogActivity(0, "Unable to remove application pool " & strPool & ": " & ex.Message)
+                End Try
+            Next
         End Sub
 
     End Module
