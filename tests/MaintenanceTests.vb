@@ -1,5 +1,3 @@
-Imports Microsoft.Win32
-
 ''' <summary>
 ''' Issue 7: the maintenance jobs (blocking files, configuration repair, MMC registration, patches,
 ''' removal) on the stand-in machine, and the rules they rest on.
@@ -43,7 +41,7 @@ Public Class MaintenanceTests
     End Function
 
     Private Function SnapInNames() As List(Of String)
-        Using key As RegistryKey = Registry.LocalMachine.OpenSubKey(StandInMachine.ProductKey & "\" & SnapIns)
+        Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(StandInMachine.ProductKey & "\" & SnapIns)
             If key Is Nothing Then Return New List(Of String)
             Return key.GetSubKeyNames().Select(Function(s) UCase(s)).OrderBy(Function(s) s).ToList()
         End Using

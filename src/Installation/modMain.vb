@@ -1,5 +1,3 @@
-Imports Microsoft.Win32
-
 Namespace Global.CylaTia.Installation
 
     Public Module modMain
@@ -46,11 +44,11 @@ Namespace Global.CylaTia.Installation
         ''' </summary>
         Public Sub MMCClean()
             LogActivity(0, "Merging existing MMC registrations")
-            Using key As RegistryKey = Registry.LocalMachine.OpenSubKey(SnapInsKey, True)
+            Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(SnapInsKey, True)
                 If key IsNot Nothing Then
                     For Each strName As String In key.GetSubKeyNames()
                         Dim strPath As String
-                        Using snapIn As RegistryKey = key.OpenSubKey(strName)
+                        Using snapIn As Microsoft.Win32.RegistryKey = key.OpenSubKey(strName)
                             strPath = CStr(snapIn.GetValue("Path", ""))
                         End Using
                         If Not FileExists(strPath) Then
@@ -73,7 +71,7 @@ Namespace Global.CylaTia.Installation
 
         Public Sub MMCRemove()
             LogActivity(0, "Unregistering administration (MMC) components in " & GetApplicationDirectory(""))
-            Using key As RegistryKey = Registry.LocalMachine.OpenSubKey(SnapInsKey, True)
+            Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(SnapInsKey, True)
                 If key Is Nothing Then Exit Sub
                 For Each strFile As String In GetAdminComponents()
                     key.DeleteSubKeyTree(System.IO.Path.GetFileName(strFile), False)

@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Net
-
 Namespace Global.CylaTia.Installation
 
     Public Module modPatch
@@ -17,13 +14,13 @@ Namespace Global.CylaTia.Installation
             Dim lngRepaired As Integer = 0
 
             LogActivity(0, "Repairing configuration files in " & strConfigDir)
-            For Each strBackup As String In Directory.GetFiles(strConfigDir, "*", SearchOption.AllDirectories)
-                If UCase(Path.GetExtension(strBackup)) = ".BIF" Then
-                    strList = Path.ChangeExtension(strBackup, ".TAB")
+            For Each strBackup As String In System.IO.Directory.GetFiles(strConfigDir, "*", System.IO.SearchOption.AllDirectories)
+                If UCase(System.IO.Path.GetExtension(strBackup)) = ".BIF" Then
+                    strList = System.IO.Path.ChangeExtension(strBackup, ".TAB")
                     If Not FileExists(strList) OrElse FileLen(strList) = 0 Then
                         Try
-                            File.Delete(strList)
-                            File.Move(strBackup, strList)
+                            System.IO.File.Delete(strList)
+                            System.IO.File.Move(strBackup, strList)
                             lngRepaired = lngRepaired + 1
                             LogActivity(0, "Restored " & strList & " from " & strBackup)
                         Catch ex As Exception
@@ -86,25 +83,25 @@ Namespace Global.CylaTia.Installation
         ''' </summary>
         Public Sub CreateGreyListExclusions()
             Dim strFileName As String = GetMailConfigDirectory() & "\GREYLIST-EXCEPTIONS.TAB"
-            Dim strBackup As String = Path.ChangeExtension(strFileName, ".BIF")
+            Dim strBackup As String = System.IO.Path.ChangeExtension(strFileName, ".BIF")
             Dim colLines As New List(Of String)
-            Dim colAddresses As New List(Of IPAddress)
+            Dim colAddresses As New List(Of System.Net.IPAddress)
 
             LogActivity(0, "Creating greylisting exceptions in " & strFileName)
             If FileExists(strFileName) Then
-                For Each strLine As String In File.ReadAllLines(strFileName)
+                For Each strLine As String In System.IO.File.ReadAllLines(strFileName)
                     If strLine.Length > 0 Then colLines.Add(strLine)
                 Next
             End If
 
             Try
-                colAddresses.AddRange(Dns.GetHostAddresses(GetNodeName()))
+                colAddresses.AddRange(System.Net.Dns.GetHostAddresses(GetNodeName()))
             Catch ex As Exception
                 LogActivity(0, "Unable to resolve " & GetNodeName() & ": " & ex.Message)
             End Try
-            colAddresses.Add(IPAddress.Loopback)
+            colAddresses.Add(System.Net.IPAddress.Loopback)
 
-            For Each address As IPAddress In colAddresses
+            For Each address As System.Net.IPAddress In colAddresses
                 Dim strAddress As String = address.ToString()
                 If Not colLines.Exists(Function(s) UCase(s) = UCase(strAddress)) Then
                     colLines.Add(strAddress)
@@ -113,10 +110,10 @@ Namespace Global.CylaTia.Installation
             Next
 
             ' The old list is kept as .BIF until the new .TAB is written.
-            File.Delete(strBackup)
-            If FileExists(strFileName) Then File.Move(strFileName, strBackup)
-            File.WriteAllText(strFileName, String.Join(vbCrLf, colLines))
-            File.Delete(strBackup)
+            System.IO.File.Delete(strBackup)
+            If FileExists(strFileName) Then System.IO.File.Move(strFileName, strBackup)
+            System.IO.File.WriteAllText(strFileName, String.Join(vbCrLf, colLines))
+            System.IO.File.Delete(strBackup)
         End Sub
 
     End Module
