@@ -7,14 +7,6 @@ Public Class MaintenanceTests
     Private Const SnapIns As String = "MMC\SnapIns"
 
     ''' <summary>
-    ''' xunit runs a shadow copy of LanreFen.exe without Stubs.exe beside it: RunProgram's mono
-    ''' finds it in the build folder through MONO_PATH.
-    ''' </summary>
-    Public Sub New()
-        Environment.SetEnvironmentVariable("MONO_PATH", Path.GetDirectoryName(New Uri(GetType(LanreFen.modInstall).Assembly.CodeBase).LocalPath))
-    End Sub
-
-    ''' <summary>
     ''' Opens the main window in-process, runs the list entry with Execute and answers each
     ''' "Operation Status" message box; returns the captions answered.
     ''' </summary>
