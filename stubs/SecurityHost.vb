@@ -3,10 +3,6 @@
 ' below a folder), registry key permissions, the logon account of each service, and the file
 ' system of each volume. It keeps all of it in one file, %Windir%\System32\config\security.xml,
 ' read at each call and written back after each change. Results are Windows' error codes.
-Imports System.Security.AccessControl
-Imports System.Xml.Linq
-Imports Microsoft.Win32
-
 Namespace Global.CylaTia.StandIns
 
     Public NotInheritable Class SecurityHost
@@ -33,10 +29,10 @@ Namespace Global.CylaTia.StandIns
         ''' Windows registry keys the installer sets permissions on.
         ''' </summary>
         Public Shared Sub Seed(ByVal root As String)
-            Dim state As New XElement("security",
-                New XElement("volume", New XAttribute("root", Path.GetPathRoot(root).Substring(0, 1) & ":\"), New XAttribute("type", "NTFS")))
+            Dim state As New System.Xml.Linq.XElement("security",
+                New System.Xml.Linq.XElement("volume", New System.Xml.Linq.XAttribute("root", Path.GetPathRoot(root).Substring(0, 1) & ":\"), New System.Xml.Linq.XAttribute("type", "NTFS")))
             For Each group As String In {"Administrators", "Users", "IIS_IUSRS", "Performance Monitor Users"}
-                state.Add(New XElement("group", New XAttribute("name", group)))
+                state.Add(New System.Xml.Linq.XElement("group", New System.Xml.Linq.XAttribute("name", group)))
             Next
             Dim bin As String = Path.Combine(StandInMachine.ProductFolder(root), "Bin")
             For Each service As String In {"MEMTAS", "MESMTPCS", "MEPOPS", "MEIMAPS", "MELCS", "MEPOCS", "MEPOPCS", "MEPTRCS", "MESMSCS", "MERADMS", "MELDAPS", "MEHTTPMS"}
@@ -49,7 +45,7 @@ Namespace Global.CylaTia.StandIns
             Directory.CreateDirectory(Path.GetDirectoryName(file))
             state.Save(file)
 
-            Using hive As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Default)
+            Using hive As Microsoft.Win32.RegistryKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, Microsoft.Win32.RegistryView.Default)
                 For Each key As String In {"SOFTWARE\Classes", "SOFTWARE\Microsoft\SystemCertificates", "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Perflib",
                                            "SYSTEM\CurrentControlSet\Control\SecurePipeServers"}
                     hive.CreateSubKey(key).Dispose()
@@ -57,17 +53,17 @@ Namespace Global.CylaTia.StandIns
             End Using
         End Sub
 
-        Private Shared Function ServiceElement(ByVal name As String, ByVal image As String, ByVal account As String) As XElement
-            Return New XElement("service", New XAttribute("name", name), New XAttribute("image", image), New XAttribute("account", account), New XAttribute("password", ""))
+        Private Shared Function ServiceElement(ByVal name As String, ByVal image As String, ByVal account As String) As System.Xml.Linq.XElement
+            Return New System.Xml.Linq.XElement("service", New System.Xml.Linq.XAttribute("name", name), New System.Xml.Linq.XAttribute("image", image), New System.Xml.Linq.XAttribute("account", account), New System.Xml.Linq.XAttribute("password", ""))
         End Function
 
-        Private Shared Function Load() As XElement
+        Private Shared Function Load() As System.Xml.Linq.XElement
             Dim file As String = StateFile()
-            If System.IO.File.Exists(file) Then Return XElement.Load(file)
-            Return New XElement("security")
+            If System.IO.File.Exists(file) Then Return System.Xml.Linq.XElement.Load(file)
+            Return New System.Xml.Linq.XElement("security")
         End Function
 
-        Private Shared Sub Save(ByVal state As XElement)
+        Private Shared Sub Save(ByVal state As System.Xml.Linq.XElement)
             Dim file As String = StateFile()
             Directory.CreateDirectory(Path.GetDirectoryName(file))
             state.Save(file)
@@ -77,7 +73,7 @@ Namespace Global.CylaTia.StandIns
             Return String.Equals(a, b, StringComparison.OrdinalIgnoreCase)
         End Function
 
-        Private Shared Function Find(ByVal state As XElement, ByVal kind As String, ByVal name As String) As XElement
+        Private Shared Function Find(ByVal state As System.Xml.Linq.XElement, ByVal kind As String, ByVal name As String) As System.Xml.Linq.XElement
             Return state.Elements(kind).FirstOrDefault(Function(e) Same(e.@name, name))
         End Function
 
@@ -104,18 +100,18 @@ Namespace Global.CylaTia.StandIns
         End Function
 
         Public Shared Function AddUser(ByVal name As String, ByVal password As String, ByVal fullName As String, ByVal comment As String) As Integer
-            Dim state As XElement = Load()
+            Dim state As System.Xml.Linq.XElement = Load()
             name = AccountName(name)
             If Find(state, "account", name) IsNot Nothing Then Return NERR_UserExists
-            state.Add(New XElement("account", New XAttribute("name", name), New XAttribute("password", password),
-                                   New XAttribute("fullName", fullName), New XAttribute("comment", comment)))
+            state.Add(New System.Xml.Linq.XElement("account", New System.Xml.Linq.XAttribute("name", name), New System.Xml.Linq.XAttribute("password", password),
+                                   New System.Xml.Linq.XAttribute("fullName", fullName), New System.Xml.Linq.XAttribute("comment", comment)))
             Save(state)
             Return 0
         End Function
 
         Public Shared Function SetPassword(ByVal name As String, ByVal password As String) As Integer
-            Dim state As XElement = Load()
-            Dim account As XElement = Find(state, "account", AccountName(name))
+            Dim state As System.Xml.Linq.XElement = Load()
+            Dim account As System.Xml.Linq.XElement = Find(state, "account", AccountName(name))
             If account Is Nothing Then Return NERR_UserNotFound
             account.@password = password
             Save(state)
@@ -123,29 +119,29 @@ Namespace Global.CylaTia.StandIns
         End Function
 
         Public Shared Function AddGroup(ByVal name As String) As Integer
-            Dim state As XElement = Load()
+            Dim state As System.Xml.Linq.XElement = Load()
             If Find(state, "group", name) IsNot Nothing Then Return ERROR_ALIAS_EXISTS
-            state.Add(New XElement("group", New XAttribute("name", name)))
+            state.Add(New System.Xml.Linq.XElement("group", New System.Xml.Linq.XAttribute("name", name)))
             Save(state)
             Return 0
         End Function
 
         Public Shared Function AddGroupMember(ByVal group As String, ByVal member As String) As Integer
-            Dim state As XElement = Load()
-            Dim groupElement As XElement = Find(state, "group", group)
+            Dim state As System.Xml.Linq.XElement = Load()
+            Dim groupElement As System.Xml.Linq.XElement = Find(state, "group", group)
             If groupElement Is Nothing Then Return NERR_GroupNotFound
             member = AccountName(member)
             If Find(groupElement, "member", member) IsNot Nothing Then Return ERROR_MEMBER_IN_ALIAS
-            groupElement.Add(New XElement("member", New XAttribute("name", member)))
+            groupElement.Add(New System.Xml.Linq.XElement("member", New System.Xml.Linq.XAttribute("name", member)))
             Save(state)
             Return 0
         End Function
 
         Public Shared Function GrantRight(ByVal account As String, ByVal rightName As String) As Integer
-            Dim state As XElement = Load()
+            Dim state As System.Xml.Linq.XElement = Load()
             account = AccountName(account)
             If Not state.Elements("right").Any(Function(e) Same(e.@account, account) AndAlso e.@name = rightName) Then
-                state.Add(New XElement("right", New XAttribute("account", account), New XAttribute("name", rightName)))
+                state.Add(New System.Xml.Linq.XElement("right", New System.Xml.Linq.XAttribute("account", account), New System.Xml.Linq.XAttribute("name", rightName)))
                 Save(state)
             End If
             Return 0
@@ -156,18 +152,18 @@ Namespace Global.CylaTia.StandIns
         ''' that kind there). Inherit: folders and files below get it too. Reset: the account's
         ''' entries of that kind on and below the path are replaced by the new one.
         ''' </summary>
-        Public Shared Function SetFileAccess(ByVal fileName As String, ByVal account As String, ByVal rights As FileSystemRights, ByVal deny As Boolean, ByVal inherit As Boolean, ByVal reset As Boolean) As Integer
+        Public Shared Function SetFileAccess(ByVal fileName As String, ByVal account As String, ByVal rights As System.Security.AccessControl.FileSystemRights, ByVal deny As Boolean, ByVal inherit As Boolean, ByVal reset As Boolean) As Integer
             Dim strPath As String = FullPath(fileName)
             If Not System.IO.File.Exists(strPath) AndAlso Not Directory.Exists(strPath) Then Return ERROR_FILE_NOT_FOUND
-            Dim state As XElement = Load()
+            Dim state As System.Xml.Linq.XElement = Load()
             account = AccountName(account)
             Dim strType As String = If(deny, "deny", "allow")
             Dim entries = state.Elements("file").Where(Function(e) Same(e.@account, account) AndAlso e.@type = strType)
             If reset Then entries.Where(Function(e) Same(e.@path, strPath) OrElse IsBelow(e.@path, strPath)).Remove()
-            Dim entry As XElement = entries.FirstOrDefault(Function(e) Same(e.@path, strPath))
+            Dim entry As System.Xml.Linq.XElement = entries.FirstOrDefault(Function(e) Same(e.@path, strPath))
             If entry Is Nothing Then
-                state.Add(New XElement("file", New XAttribute("path", strPath), New XAttribute("account", account), New XAttribute("type", strType),
-                                       New XAttribute("rights", CInt(rights)), New XAttribute("inherit", inherit)))
+                state.Add(New System.Xml.Linq.XElement("file", New System.Xml.Linq.XAttribute("path", strPath), New System.Xml.Linq.XAttribute("account", account), New System.Xml.Linq.XAttribute("type", strType),
+                                       New System.Xml.Linq.XAttribute("rights", CInt(rights)), New System.Xml.Linq.XAttribute("inherit", inherit)))
             Else
                 entry.@rights = CStr(CInt(entry.@rights) Or CInt(rights))
                 entry.@inherit = CStr(CBool(entry.@inherit) Or inherit)
@@ -182,7 +178,7 @@ Namespace Global.CylaTia.StandIns
         Public Shared Function RemoveFileAccess(ByVal fileName As String, ByVal account As String, ByVal deny As Boolean) As Integer
             Dim strPath As String = FullPath(fileName)
             If Not System.IO.File.Exists(strPath) AndAlso Not Directory.Exists(strPath) Then Return ERROR_FILE_NOT_FOUND
-            Dim state As XElement = Load()
+            Dim state As System.Xml.Linq.XElement = Load()
             account = AccountName(account)
             state.Elements("file").Where(Function(e) Same(e.@path, strPath) AndAlso Same(e.@account, account) AndAlso e.@type = If(deny, "deny", "allow")).Remove()
             Save(state)
@@ -199,21 +195,21 @@ Namespace Global.CylaTia.StandIns
         ''' member of: the entries on the path and, when inherited ones count, the inheritable
         ''' entries of the folders above it; deny entries take their rights away.
         ''' </summary>
-        Public Shared Function EffectiveFileRights(ByVal account As String, ByVal fileName As String, ByVal includeInherited As Boolean) As FileSystemRights
+        Public Shared Function EffectiveFileRights(ByVal account As String, ByVal fileName As String, ByVal includeInherited As Boolean) As System.Security.AccessControl.FileSystemRights
             Dim strPath As String = FullPath(fileName)
-            Dim state As XElement = Load()
+            Dim state As System.Xml.Linq.XElement = Load()
             account = AccountName(account)
             Dim principals As New List(Of String) From {account}
             principals.AddRange(state.Elements("group").Where(Function(g) Find(g, "member", account) IsNot Nothing).Select(Function(g) g.@name))
             Dim lngAllowed As Integer = 0
             Dim lngDenied As Integer = 0
-            For Each entry As XElement In state.Elements("file")
+            For Each entry As System.Xml.Linq.XElement In state.Elements("file")
                 If Not principals.Any(Function(p) Same(p, entry.@account)) Then Continue For
                 If Same(entry.@path, strPath) OrElse (includeInherited AndAlso CBool(entry.@inherit) AndAlso IsBelow(strPath, entry.@path)) Then
                     If entry.@type = "deny" Then lngDenied = lngDenied Or CInt(entry.@rights) Else lngAllowed = lngAllowed Or CInt(entry.@rights)
                 End If
             Next
-            Return CType(lngAllowed And Not lngDenied, FileSystemRights)
+            Return CType(lngAllowed And Not lngDenied, System.Security.AccessControl.FileSystemRights)
         End Function
 
         ''' <summary>
@@ -221,16 +217,16 @@ Namespace Global.CylaTia.StandIns
         ''' stays full. A key that does not exist gives ERROR_FILE_NOT_FOUND.
         ''' </summary>
         Public Shared Function SetKeyAccess(ByVal keyName As String, ByVal account As String, ByVal access As String) As Integer
-            Using hive As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Default)
-                Using key As RegistryKey = hive.OpenSubKey(keyName)
+            Using hive As Microsoft.Win32.RegistryKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, Microsoft.Win32.RegistryView.Default)
+                Using key As Microsoft.Win32.RegistryKey = hive.OpenSubKey(keyName)
                     If key Is Nothing Then Return ERROR_FILE_NOT_FOUND
                 End Using
             End Using
-            Dim state As XElement = Load()
+            Dim state As System.Xml.Linq.XElement = Load()
             account = AccountName(account)
-            Dim entry As XElement = state.Elements("key").FirstOrDefault(Function(e) Same(e.@path, keyName) AndAlso Same(e.@account, account))
+            Dim entry As System.Xml.Linq.XElement = state.Elements("key").FirstOrDefault(Function(e) Same(e.@path, keyName) AndAlso Same(e.@account, account))
             If entry Is Nothing Then
-                state.Add(New XElement("key", New XAttribute("path", keyName), New XAttribute("account", account), New XAttribute("access", access)))
+                state.Add(New System.Xml.Linq.XElement("key", New System.Xml.Linq.XAttribute("path", keyName), New System.Xml.Linq.XAttribute("account", account), New System.Xml.Linq.XAttribute("access", access)))
             ElseIf entry.@access <> "full" Then
                 entry.@access = access
             End If
@@ -242,7 +238,7 @@ Namespace Global.CylaTia.StandIns
         ''' The file system of a volume ("C:\"-style root), or "" for a volume this machine lacks.
         ''' </summary>
         Public Shared Function VolumeType(ByVal root As String) As String
-            Dim volume As XElement = Load().Elements("volume").FirstOrDefault(Function(e) Same(e.@root, root))
+            Dim volume As System.Xml.Linq.XElement = Load().Elements("volume").FirstOrDefault(Function(e) Same(e.@root, root))
             Return If(volume Is Nothing, "", volume.@type)
         End Function
 
@@ -254,8 +250,8 @@ Namespace Global.CylaTia.StandIns
         End Function
 
         Public Shared Function SetServiceLogon(ByVal name As String, ByVal account As String, ByVal password As String) As Integer
-            Dim state As XElement = Load()
-            Dim service As XElement = Find(state, "service", name)
+            Dim state As System.Xml.Linq.XElement = Load()
+            Dim service As System.Xml.Linq.XElement = Find(state, "service", name)
             If service Is Nothing Then Return ERROR_SERVICE_DOES_NOT_EXIST
             service.@account = account
             service.@password = password

@@ -1,7 +1,3 @@
-Imports System.Security.AccessControl
-Imports System.Text.RegularExpressions
-Imports System.Windows.Forms
-Imports System.Xml.Linq
 Imports CylaTia.StandIns
 
 ''' <summary>
@@ -13,8 +9,8 @@ Public Class SecurityTests
 
     Private Shared ReadOnly Excluded As String() = {"MEMTAS", "MELCS", "MEPOPCS", "MEPTRCS", "MEPOCS", "MESMSCS", "MERADMS"}
 
-    Private Shared Function State() As XElement
-        Return XElement.Load(SecurityHost.StateFile())
+    Private Shared Function State() As System.Xml.Linq.XElement
+        Return System.Xml.Linq.XElement.Load(SecurityHost.StateFile())
     End Function
 
     Private Shared Function Password(ByVal account As String) As String
@@ -31,11 +27,11 @@ Public Class SecurityTests
     End Function
 
     ''' <summary>
-    ''' The rights of the account's allow (or deny) entry on the path itself, 0 for none.
+    ''' The rights of the account's allow (or deny) entry on the path itself, "" for none.
     ''' </summary>
-    Private Shared Function Entry(ByVal path As String, ByVal account As String, Optional ByVal type As String = "allow") As FileSystemRights
+    Private Shared Function Entry(ByVal path As String, ByVal account As String, Optional ByVal type As String = "allow") As String
         Dim e = State().Elements("file").FirstOrDefault(Function(x) x.@path = SecurityHost.FullPath(path) AndAlso x.@account = account AndAlso x.@type = type)
-        Return If(e Is Nothing, 0, CType(CInt(e.@rights), FileSystemRights))
+        Return If(e Is Nothing, "", CType(CInt(e.@rights), System.Security.AccessControl.FileSystemRights).ToString())
     End Function
 
     Private Shared Function KeyAccess(ByVal account As String, Optional ByVal key As String = StandInMachine.ProductKey) As String
@@ -70,17 +66,17 @@ Public Class SecurityTests
     Private Shared Function Execute(ByVal main As LanreFen.frmMain, ByVal index As Integer, ByVal ParamArray answers As String()) As List(Of String)
         Dim titles As New List(Of String)
         Dim pending As New Queue(Of String)(answers)
-        Dim answered As New HashSet(Of Form)
-        Dim timer As New Timer() With {.Interval = 200}
+        Dim answered As New HashSet(Of System.Windows.Forms.Form)
+        Dim timer As New System.Windows.Forms.Timer() With {.Interval = 200}
         AddHandler timer.Tick,
             Sub()
-                For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                For Each f As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().ToList()
                     If f Is main OrElse TypeOf f Is LanreFen.frmWait OrElse Not f.Visible OrElse Not answered.Add(f) Then Continue For
                     titles.Add(f.Text)
                     If pending.Count = 0 Then f.Close() : Continue For
                     Dim answer As String = pending.Dequeue()
-                    Dim input = f.Controls.OfType(Of TextBox)().FirstOrDefault()
-                    Dim button = f.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = answer)
+                    Dim input = f.Controls.OfType(Of System.Windows.Forms.TextBox)().FirstOrDefault()
+                    Dim button = f.Controls.OfType(Of System.Windows.Forms.Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = answer)
                     If input IsNot Nothing Then
                         input.Text = answer
                         f.AcceptButton.PerformClick()
@@ -93,14 +89,14 @@ Public Class SecurityTests
             End Sub
         ' What other windows of this process throw while a dialog pumps messages is not this job's.
         Dim ignore As Threading.ThreadExceptionEventHandler = Sub(sender, e) Return
-        AddHandler Application.ThreadException, ignore
+        AddHandler System.Windows.Forms.Application.ThreadException, ignore
         timer.Start()
         Try
             main.lstActions.SelectedIndex = index
             main.CmdExecute.PerformClick()
         Finally
             timer.Dispose()
-            RemoveHandler Application.ThreadException, ignore
+            RemoveHandler System.Windows.Forms.Application.ThreadException, ignore
         End Try
         Return titles
     End Function
@@ -129,10 +125,10 @@ Public Class SecurityTests
         Assert.Contains("SeBatchLogonRight", Rights("IME_USER"))
         Assert.Contains("SeServiceLogonRight", Rights("IME_ADMIN"))
         For Each folder As String In {"Queues", "Logging", "Config", "BadMail", "Spam"}
-            Assert.Equal(FileSystemRights.FullControl, Entry(ProductPath("Data", folder), "IME_ADMIN"))
+            Assert.Equal("FullControl", Entry(ProductPath("Data", folder), "IME_ADMIN"))
         Next
         ' frmSetPerms' "No" leaves the post offices alone.
-        Assert.Equal(CType(0, FileSystemRights), Entry(ProductPath("Data", "Postoffices"), "IME_ADMIN"))
+        Assert.Equal("", Entry(ProductPath("Data", "Postoffices"), "IME_ADMIN"))
         Dim log As String = ReadLog()
         Assert.Contains("BEGIN INSTALLATION - COMMON", log)
         Assert.Contains("END INSTALLATION - COMMON", log)
@@ -162,7 +158,7 @@ Public Class SecurityTests
         Assert.Equal({"IME_USER", "IME_ADMIN"}, Members("Users"))
         ' Without access on the post offices a silent run resets their permissions.
         For Each folder As String In {"Postoffices", "Queues", "Logging", "Config", "BadMail", "Spam"}
-            Assert.Equal(FileSystemRights.FullControl, Entry(ProductPath("Data", folder), "IME_ADMIN"))
+            Assert.Equal("FullControl", Entry(ProductPath("Data", folder), "IME_ADMIN"))
         Next
         Dim log As String = ReadLog()
         Assert.Contains("BEGIN INSTALLATION - COMMON", log)
@@ -184,8 +180,8 @@ Public Class SecurityTests
             Assert.Equal({"IME_ADMIN", "IME_SYSTEM"}, Members("IME_STORE_GROUP"))
             Assert.Contains("SeServiceLogonRight", Rights("IME_SYSTEM"))
             Assert.Equal("full", KeyAccess("IME_SYSTEM"))
-            Assert.Equal(FileSystemRights.FullControl, Entry(ProductPath("Data", "Queues"), "IME_SYSTEM"))
-            Assert.Equal(FileSystemRights.FullControl, Entry(ProductPath("Data", "Postoffices"), "IME_STORE_GROUP"))
+            Assert.Equal("FullControl", Entry(ProductPath("Data", "Queues"), "IME_SYSTEM"))
+            Assert.Equal("FullControl", Entry(ProductPath("Data", "Postoffices"), "IME_STORE_GROUP"))
             For Each service In ServiceAccounts().Where(Function(s) s.Key.StartsWith("ME"))
                 Assert.Equal(If(Excluded.Contains(service.Key), "LOCALSYSTEM", "IME_SYSTEM"), service.Value)
             Next
@@ -230,7 +226,7 @@ Public Class SecurityTests
         ' window's test.)
         RunProgram("syspass12", "HARDEN", "LOCALSYSTEM")
         Assert.Equal("LOCALSYSTEM", ServiceAccounts()("MESMTPCS"))
-        Assert.Equal(2, Regex.Matches(LockdownLog(), "END INSTALLATION - LOCKDOWN").Count)
+        Assert.Equal(2, System.Text.RegularExpressions.Regex.Matches(LockdownLog(), "END INSTALLATION - LOCKDOWN").Count)
     End Sub
 
     ''' <summary>
@@ -241,20 +237,20 @@ Public Class SecurityTests
     Public Sub HardenForceAddsDenyListAndRenewsExistingAccount()
         FreshMachine()
         RunProgram("syspass12", "HARDEN", "IME_SYSTEM")
-        Assert.Equal(CType(0, FileSystemRights), Entry(SystemFile("cmd.exe"), "IME_SYSTEM", "deny"))
-        Assert.Equal(CType(0, FileSystemRights), Entry(SystemFile("ACTIVEDS.DLL"), "IME_SYSTEM"))
+        Assert.Equal("", Entry(SystemFile("cmd.exe"), "IME_SYSTEM", "deny"))
+        Assert.Equal("", Entry(SystemFile("ACTIVEDS.DLL"), "IME_SYSTEM"))
         Assert.Null(KeyAccess("IME_SYSTEM", "SOFTWARE\Classes"))
 
         RunProgram("syspass34", "HARDEN-FORCE", "IME_SYSTEM")
-        Assert.Equal(FileSystemRights.FullControl, Entry(SystemFile("cmd.exe"), "IME_SYSTEM", "deny"))
-        Assert.Equal(FileSystemRights.ReadAndExecute, Entry(SystemFile("ACTIVEDS.DLL"), "IME_SYSTEM"))
+        Assert.Equal("FullControl", Entry(SystemFile("cmd.exe"), "IME_SYSTEM", "deny"))
+        Assert.Equal("ReadAndExecute", Entry(SystemFile("ACTIVEDS.DLL"), "IME_SYSTEM"))
         Assert.Equal("read", KeyAccess("IME_SYSTEM", "SOFTWARE\Classes"))
         Assert.Equal("syspass34", Password("IME_SYSTEM"))
         Assert.Equal("syspass34", State().Elements("service").First(Function(e) e.@name = "MESMTPCS").@password)
         Assert.Equal({"IME_ADMIN", "IME_SYSTEM"}, Members("IME_STORE_GROUP"))
         ' A grant on a path that does not exist is logged and skipped.
         Assert.Contains(Environment.GetEnvironmentVariable("SystemDir") & "\ICMP.dll does not exist", LockdownLog())
-        Assert.Equal(CType(0, FileSystemRights), Entry(SystemFile("ICMP.dll"), "IME_SYSTEM"))
+        Assert.Equal("", Entry(SystemFile("ICMP.dll"), "IME_SYSTEM"))
     End Sub
 
     ''' <summary>
@@ -267,9 +263,9 @@ Public Class SecurityTests
         GrantOwnerAccess(ProductPath("Data"), "IME_STORE_GROUP", False, False, True, True)
         Directory.Delete(ProductPath("Data", "BadMail"))
         RunProgram("syspass12", "HARDEN", "IME_SYSTEM")
-        Assert.Equal(CType(0, FileSystemRights), Entry(ProductPath("Data", "Postoffices"), "IME_STORE_GROUP"))
+        Assert.Equal("", Entry(ProductPath("Data", "Postoffices"), "IME_STORE_GROUP"))
         Assert.Contains(ProductPath("Data", "BadMail") & " does not exist", LockdownLog())
-        Assert.Equal(FileSystemRights.ReadAndExecute, Entry(ProductPath("Bin"), "IME_SYSTEM"))
+        Assert.Equal("ReadAndExecute", Entry(ProductPath("Bin"), "IME_SYSTEM"))
         Assert.Equal("IME_SYSTEM", ServiceAccounts()("MESMTPCS"))
     End Sub
 
