@@ -182,6 +182,7 @@ Public Class SecurityTests
             Assert.Equal("full", KeyAccess("IME_SYSTEM"))
             Assert.Equal("FullControl", Entry(ProductPath("Data", "Queues"), "IME_SYSTEM"))
             Assert.Equal("FullControl", Entry(ProductPath("Data", "Postoffices"), "IME_STORE_GROUP"))
+            Assert.Equal("FullControl", Entry(SystemFile("cmd.exe"), "IME_SYSTEM", "deny"))
             For Each service In ServiceAccounts().Where(Function(s) s.Key.StartsWith("ME"))
                 Assert.Equal(If(Excluded.Contains(service.Key), "LOCALSYSTEM", "IME_SYSTEM"), service.Value)
             Next
