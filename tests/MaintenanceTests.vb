@@ -147,7 +147,7 @@ Public Class MaintenanceTests
         Assert.Contains("Finished installation procedure on ", ReadLog())
     End Sub
 
-    ' C5: STANDARD ends with ApplyPatches (needs issue 4's InstallCommon first).
+    ' C5: STANDARD runs InstallCommon (issue 4), then ApplyPatches.
     <Fact>
     Public Sub CommandLineStandardAppliesPatches()
         TestMachine.Fresh()
@@ -156,7 +156,7 @@ Public Class MaintenanceTests
         Assert.Equal(1, ProductValue("AntiSpam", "Enabled"))
         Assert.True(File.Exists(Config("POSTOFFICE.TAB")))
         Dim log As String = ReadLog()
-        Assert.True(log.IndexOf("Applying patches") > log.IndexOf("BEGIN"))
+        Assert.InRange(log.IndexOf("END INSTALLATION - COMMON"), 0, log.IndexOf("Applying patches"))
         Assert.Contains("Patches applied", log)
     End Sub
 

@@ -99,8 +99,8 @@ Namespace Global.CylaTia.Installation
                         LogActivity(0, "No SiteId stored for " & strAliases(i) & ", nothing to remove")
                     Else
                         RemoveWebDirectory(strSiteId, strAliases(i))
-                        DeleteRegistryValue(strKeys(i), "SiteId", 0)
                     End If
+                    DeleteRegistryValue(strKeys(i), "SiteId", 0)
                 Catch ex As Exception
                     LogActivity(0, "Unable to remove " & strAliases(i) & ": " & ex.Message)
                 End Try
