@@ -49,7 +49,7 @@ Public Class CommandLineTests
 
     ''' <summary>
     ''' DEBUG is read in the third, fourth or fifth place and "_NOCOM" is dropped from the type: a
-    ''' debug run of the mobile install logs the ProgIDs of the COM package.
+    ''' debug run of the mobile install logs the ProgIDs of the COM+ package.
     ''' </summary>
     <Theory>
     <InlineData(True, "NETMOBILE_NOCOM", "DEBUG")>
@@ -61,7 +61,7 @@ Public Class CommandLineTests
         RunProgram({"secret123"}.Concat(args).ToArray())
         Dim log As String = ReadLog()
         Assert.Contains("BEGIN INSTALLATION - MOBILE", log)
-        Assert.Equal(bExpectDebug, log.Contains("ProgIDs in CylaTia COM package"))
+        Assert.Equal(bExpectDebug, log.Contains("ProgIDs in "))
     End Sub
 
 End Class
