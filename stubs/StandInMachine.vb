@@ -98,6 +98,7 @@ Public Module StandInMachine
                 End Using
             Next
         End Using
+        Global.CylaTia.Platform.DNSManagement.Seed(root)
         Return root
     End Function
 
