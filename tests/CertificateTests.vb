@@ -7,14 +7,6 @@ Imports System.Xml.Linq
 ''' </summary>
 Public Class CertificateTests
 
-    ''' <summary>
-    ''' xunit runs a shadow copy of LanreFen.exe without the libraries beside it: RunProgram's mono
-    ''' finds BouncyCastle.Cryptography in the build folder through MONO_PATH.
-    ''' </summary>
-    Public Sub New()
-        Environment.SetEnvironmentVariable("MONO_PATH", Path.GetDirectoryName(New Uri(GetType(LanreFen.modInstall).Assembly.CodeBase).LocalPath))
-    End Sub
-
     Private Shared Function MachineCertificates() As List(Of X509Certificate2)
         Dim store As New X509Store("MY", StoreLocation.LocalMachine)
         store.Open(OpenFlags.ReadOnly)
