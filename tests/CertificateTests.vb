@@ -106,7 +106,8 @@ Public Class CertificateTests
         Dim https As XElement = site.Descendants("binding").Single(Function(b) b.@protocol = "https")
         Assert.Equal(certificate.GetCertHashString(), https.@certificateHash, ignoreCase:=True)
         Assert.Contains(site.Descendants("binding"), Function(b) b.@bindingInformation = "*:80:autodiscover.example.test")
-        Assert.Contains(config.Descendants("application"), Function(a) a.@path.ToLower() = "/meprotocols" AndAlso a.@applicationPool = "CylaTiaEASPool")
+        Assert.Contains(config.Descendants("applicationPools").Elements("add"), Function(p) p.@name = "CylaTiaEASPool")
+        Assert.Equal("CylaTiaEASPool", site.Element("application").@applicationPool)
 
         Dim records = Zone("example.test").Elements("Record")
         Assert.Contains(records.Single(Function(r) r.@Name = "autodiscover").@Data, addresses)
