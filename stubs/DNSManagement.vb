@@ -103,11 +103,35 @@ Namespace Global.CylaTia.Platform
                 For Each certificate As X509Certificate2 In store.Certificates.Cast(Of X509Certificate2)().ToList()
                     If String.Equals(certificate.GetNameInfo(X509NameType.SimpleName, False), Environment.MachineName, StringComparison.OrdinalIgnoreCase) Then
                         store.Remove(certificate)
+                        RemoveKeyContainer(certificate)
                     End If
                 Next
             Finally
                 store.Close()
             End Try
+        End Sub
+
+        ''' <summary>
+        ''' Mono keeps a machine certificate's key in the key container named by the hex SHA-256 hash
+        ''' of the certificate's signed part (its first DER element): that key goes with it.
+        ''' </summary>
+        Private Shared Sub RemoveKeyContainer(ByVal certificate As X509Certificate2)
+            Dim raw As Byte() = certificate.RawData
+            Dim offset As Integer = If(raw(1) < &H80, 2, 2 + (raw(1) And &H7F))
+            Dim length As Integer = raw(offset + 1)
+            Dim header As Integer = 2
+            If length >= &H80 Then
+                header = 2 + (length And &H7F)
+                length = 0
+                For i As Integer = offset + 2 To offset + header - 1
+                    length = length * 256 + raw(i)
+                Next
+            End If
+            Dim hash As Byte() = Security.Cryptography.SHA256.Create().ComputeHash(raw, offset, header + length)
+            Dim container As New Security.Cryptography.CspParameters() With {.KeyContainerName = BitConverter.ToString(hash).Replace("-", ""), .Flags = Security.Cryptography.CspProviderFlags.UseMachineKeyStore}
+            Using rsa As New Security.Cryptography.RSACryptoServiceProvider(container)
+                rsa.PersistKeyInCsp = False
+            End Using
         End Sub
 
     End Class
