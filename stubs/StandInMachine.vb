@@ -99,6 +99,7 @@ Public Module StandInMachine
             Next
         End Using
         Global.CylaTia.Administration.Web.Servers.WebServerManagerFactory.Seed(root)
+        Global.CylaTia.Platform.DNSManagement.Seed(root)
         CylaTia.StandIns.SecurityHost.Seed(root)
         SeedMaintenance(root)
         Return root
