@@ -120,6 +120,7 @@ Public Class WebTests
         TestMachine.Fresh()
         Dim answered As List(Of String) = MainWindow(1,
             [Step](Titled("MailEnable System Account Passwords"), Answer(Pw)),
+            [Step](Titled("Error"), Ok()),
             [Step](Titled("Select WebMail Web Root"), Sub(f) DirectCast(f, LanreFen.frmSelectWeb).CmdOK.PerformClick()),
             [Step](HostHeadersDialog(), Sub(f) f.Close()),
             [Step](Titled("Select Web Admininistration Web Root"), Sub(f) DirectCast(f, LanreFen.frmSelectWeb).CmdOK.PerformClick()),
@@ -210,6 +211,20 @@ Public Class WebTests
         Assert.Equal(1, ProductValue("Services\WebMail", "Virtual Directory"))
     End Sub
 
+    ''' <summary>Changes mail.example.test:8080 to mail2.example.test:8081 in the edit dialog.</summary>
+    Private Sub EditHostHeader(ByVal edit As LanreFen.frmIISHostHeader)
+        edit.MEAppName = "WebMail"
+        edit.FormMode = MeeformMode.Edit
+        edit.hostname = "mail.example.test"
+        edit.IPAddress = ""
+        edit.Port = "8080"
+        WithDialogs(Sub() edit.ShowDialog(), [Step](HostHeaderDialog(), Sub(f)
+                                                                             edit.TxtHostName.Text = "mail2.example.test"
+                                                                             edit.txtPort.Text = "8081"
+                                                                             edit.CmdOK.PerformClick()
+                                                                         End Sub))
+    End Sub
+
     ' The host headers dialogs: add (a port that is not a number is refused), edit, remove.
     <Fact>
     Public Sub HostHeadersAreAddedEditedAndRemoved()
@@ -240,17 +255,9 @@ Public Class WebTests
         Assert.Equal({"webmail|(All Unassigned)|80", "mail.example.test|(All Unassigned)|8080"}, listed)
         Assert.Equal({"webmail:80", "mail.example.test:8080"}, Hosts("CylaTia WebMail"))
 
-        Dim edit As New LanreFen.frmIISHostHeader
-        edit.MEAppName = "WebMail"
-        edit.FormMode = MeeformMode.Edit
-        edit.hostname = "mail.example.test"
-        edit.IPAddress = ""
-        edit.Port = "8080"
-        WithDialogs(Sub() edit.ShowDialog(), [Step](HostHeaderDialog(), Sub(f)
-                                                                             edit.TxtHostName.Text = "mail2.example.test"
-                                                                             edit.txtPort.Text = "8081"
-                                                                             edit.CmdOK.PerformClick()
-                                                                         End Sub))
+        Using edit As New LanreFen.frmIISHostHeader
+            EditHostHeader(edit)
+        End Using
         Assert.Equal({"webmail:80", "mail2.example.test:8081"}, Hosts("CylaTia WebMail"))
 
         WithDialogs(Sub() EnsureWebSiteExists("MEWebMail", Pw, True),

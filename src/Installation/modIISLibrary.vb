@@ -411,9 +411,10 @@ Namespace Global.CylaTia.Installation
             End Using
 
             If bConfigureHostHeaders And UCase(Right(CommandLine(), 2)) <> "/S" Then
-                Dim frmHosts As New Global.LanreFen.frmIISHostHeaders
-                frmHosts.MEAppName = strAppName
-                frmHosts.ShowDialog()
+                Using frmHosts As New Global.LanreFen.frmIISHostHeaders
+                    frmHosts.MEAppName = strAppName
+                    frmHosts.ShowDialog()
+                End Using
             End If
             Return 1
         End Function
