@@ -212,7 +212,7 @@ Namespace Global.CylaTia.Installation
                 If Len(PoolRuntimeVersion(NETVersion)) > 0 Then
                     pool.ManagedRuntimeVersion = PoolRuntimeVersion(NETVersion)
                 ElseIf Len(pool.ManagedRuntimeVersion) = 0 Then
-                    pool.ManagedRuntimeVersion = PoolRuntimeVersion(DetectASPNetEnvironment("", "", "").ASPNetSiteFrameworkVersion)
+                    pool.ManagedRuntimeVersion = PoolRuntimeVersion(DetectASPNetEnvironment(AppPoolName, "", "").ASPNetSiteFrameworkVersion)
                 End If
                 pool.State = "Started"
                 manager.CommitChanges()
