@@ -195,15 +195,17 @@ Public Class WebTests
     <Fact>
     Public Sub InteractiveWebMailInstallAsksForTheSite()
         TestMachine.Fresh()
+        Dim sites As New List(Of String)
         Dim answered As List(Of String) = WithDialogs(
             Sub() LanreFen.modInstall.SelectAndInstallWebMail("", False, Pw, False, 1, False, True, ""),
             [Step](Titled("Select WebMail Web Root"), Sub(f)
                                                           Dim selectWeb As LanreFen.frmSelectWeb = DirectCast(f, LanreFen.frmSelectWeb)
-                                                          Assert.Equal({"(1) Default Web Site", "(2) CylaTia Protocols"}, selectWeb.lstWebServers.Items.Cast(Of String))
+                                                          sites.AddRange(selectWeb.lstWebServers.Items.Cast(Of String))
                                                           selectWeb.lstWebServers.SelectedIndex = 1
                                                           selectWeb.CmdOK.PerformClick()
                                                       End Sub),
             [Step](HostHeadersDialog(), Sub(f) f.Close()))
+        Assert.Equal({"(1) Default Web Site", "(2) CylaTia Protocols"}, sites)
         Assert.Equal("WebMail-IIS Host Headers", answered.Last())
         Assert.Equal("CylaTiaAppPool", WebDir("CylaTia Protocols", "/MEWebMail").ApplicationPool)
         Assert.Null(WebDir("Default Web Site", "/MEWebMail"))
@@ -235,7 +237,7 @@ Public Class WebTests
             [Step](HostHeadersDialog(), Sub(f) DirectCast(f, LanreFen.frmIISHostHeaders).CmdAdd.PerformClick()),
             [Step](HostHeaderDialog(), Sub(f)
                                            Dim dialog As LanreFen.frmIISHostHeader = DirectCast(f, LanreFen.frmIISHostHeader)
-                                           Assert.Equal("(All Unassigned)", dialog.cboIPAddress.Text)
+                                           listed.Add(dialog.cboIPAddress.Text)
                                            dialog.TxtHostName.Text = "mail.example.test"
                                            dialog.txtPort.Text = "eighty"
                                            dialog.CmdOK.PerformClick()
@@ -252,7 +254,7 @@ Public Class WebTests
                                             f.Close()
                                         End Sub))
         Assert.Equal({"WebMail-IIS Host Headers", "IIS Host Header", "Error", "IIS Host Header", "WebMail-IIS Host Headers"}, answered)
-        Assert.Equal({"webmail|(All Unassigned)|80", "mail.example.test|(All Unassigned)|8080"}, listed)
+        Assert.Equal({"(All Unassigned)", "webmail|(All Unassigned)|80", "mail.example.test|(All Unassigned)|8080"}, listed)
         Assert.Equal({"webmail:80", "mail.example.test:8080"}, Hosts("CylaTia WebMail"))
 
         Using edit As New LanreFen.frmIISHostHeader
