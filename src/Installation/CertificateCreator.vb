@@ -69,6 +69,15 @@ Namespace Global.CylaTia.Installation
                 certificate = New X509Certificate2(stream.ToArray(), strPassword, X509KeyStorageFlags.MachineKeySet Or X509KeyStorageFlags.PersistKeySet Or X509KeyStorageFlags.Exportable)
             End Using
 
+            ' Mono's store keeps the certificate alone; its key goes first to the machine key
+            ' container where the store looks for it: named by the SHA-256 hash of the signed part,
+            ' in hex.
+            Dim strContainer As String = BitConverter.ToString(System.Security.Cryptography.SHA256.Create().ComputeHash(bcCertificate.GetTbsCertificate())).Replace("-", "")
+            Dim keyContainer As New System.Security.Cryptography.CspParameters() With {.KeyContainerName = strContainer, .Flags = System.Security.Cryptography.CspProviderFlags.UseMachineKeyStore}
+            Using rsa As New System.Security.Cryptography.RSACryptoServiceProvider(keyContainer)
+                rsa.ImportParameters(DotNetUtilities.ToRSAParameters(CType(keyPair.Private, Org.BouncyCastle.Crypto.Parameters.RsaPrivateCrtKeyParameters)))
+                rsa.PersistKeyInCsp = True
+            End Using
             Dim store As New X509Store("MY", StoreLocation.LocalMachine)
             store.Open(OpenFlags.ReadWrite)
             Try
@@ -76,14 +85,6 @@ Namespace Global.CylaTia.Installation
             Finally
                 store.Close()
             End Try
-            ' Mono's store keeps the certificate alone; its key goes to the machine key container
-            ' where the store looks for it: named by the SHA-256 hash of the signed part, in hex.
-            Dim strContainer As String = BitConverter.ToString(System.Security.Cryptography.SHA256.Create().ComputeHash(bcCertificate.GetTbsCertificate())).Replace("-", "")
-            Dim keyContainer As New System.Security.Cryptography.CspParameters() With {.KeyContainerName = strContainer, .Flags = System.Security.Cryptography.CspProviderFlags.UseMachineKeyStore}
-            Using rsa As New System.Security.Cryptography.RSACryptoServiceProvider(keyContainer)
-                rsa.ImportParameters(DotNetUtilities.ToRSAParameters(CType(keyPair.Private, Org.BouncyCastle.Crypto.Parameters.RsaPrivateCrtKeyParameters)))
-                rsa.PersistKeyInCsp = True
-            End Using
             Return certificate
         End Function
 
