@@ -229,7 +229,10 @@ Namespace Global.CylaTia.Administration.Web.Servers
             Doc.Save(mPath)
         End Sub
 
+        ' Drops what was read; changes not committed are lost, as with IIS.
         Public Sub Dispose() Implements IDisposable.Dispose
+            mSites.Clear()
+            mPools.Clear()
         End Sub
     End Class
 
