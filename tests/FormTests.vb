@@ -41,17 +41,17 @@ Public Class FormTests
         psi.UseShellExecute = False
         Using p As Process = Process.Start(psi)
             Try
-                ' Each control is a window of its own here: the Close button is found by its text.
-                Dim strButton As String = ""
+                ' Each control is a window of its own here, and forms shown before in this process
+                ' may leave theirs: every visible window named Close is clicked until the program ends.
                 For i As Integer = 1 To 60
-                    strButton = RunTool("xdotool", "search --name ""^Close$""").Trim()
-                    If strButton <> "" Then Exit For
+                    For Each strButton As String In RunTool("xdotool", "search --onlyvisible --name ""^Close$""").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                        RunTool("xdotool", "mousemove --window " & strButton & " 5 5 click 1")
+                        If p.WaitForExit(1000) Then Exit For
+                    Next
+                    If p.HasExited Then Exit For
                     Threading.Thread.Sleep(500)
                 Next
-                Assert.NotEqual("", strButton)
-                Threading.Thread.Sleep(1000)
-                RunTool("xdotool", "mousemove --window " & strButton.Split(CChar(vbLf))(0) & " 5 5 click 1")
-                Assert.True(p.WaitForExit(20000))
+                Assert.True(p.HasExited)
             Finally
                 If Not p.HasExited Then p.Kill()
             End Try

@@ -44,7 +44,15 @@ Namespace Global.CylaTia.Installation
             Dim random As New SecureRandom()
             Dim keyGenerator As New RsaKeyPairGenerator()
             keyGenerator.Init(New KeyGenerationParameters(random, 2048))
-            Dim keyPair As AsymmetricCipherKeyPair = keyGenerator.GenerateKeyPair()
+            ' Mono's store pads a shorter private part with leading zeros, and its TLS layer then
+            ' reads the certificate as having no private key: only keys whose parts fill their
+            ' length are used.
+            Dim keyPair As AsymmetricCipherKeyPair
+            Dim key As Org.BouncyCastle.Crypto.Parameters.RsaPrivateCrtKeyParameters
+            Do
+                keyPair = keyGenerator.GenerateKeyPair()
+                key = CType(keyPair.Private, Org.BouncyCastle.Crypto.Parameters.RsaPrivateCrtKeyParameters)
+            Loop Until key.Exponent.BitLength > 2040 AndAlso key.DP.BitLength > 1016 AndAlso key.DQ.BitLength > 1016 AndAlso key.QInv.BitLength > 1016
 
             Dim subject As X509Name = X509Name.GetInstance(Asn1Object.FromByteArray(SubjectName.RawData))
             Dim generator As New X509V3CertificateGenerator()
@@ -75,7 +83,7 @@ Namespace Global.CylaTia.Installation
             Dim strContainer As String = BitConverter.ToString(System.Security.Cryptography.SHA256.Create().ComputeHash(bcCertificate.GetTbsCertificate())).Replace("-", "")
             Dim keyContainer As New System.Security.Cryptography.CspParameters() With {.KeyContainerName = strContainer, .Flags = System.Security.Cryptography.CspProviderFlags.UseMachineKeyStore}
             Using rsa As New System.Security.Cryptography.RSACryptoServiceProvider(keyContainer)
-                rsa.ImportParameters(DotNetUtilities.ToRSAParameters(CType(keyPair.Private, Org.BouncyCastle.Crypto.Parameters.RsaPrivateCrtKeyParameters)))
+                rsa.ImportParameters(DotNetUtilities.ToRSAParameters(key))
                 rsa.PersistKeyInCsp = True
             End Using
             Dim store As New X509Store("MY", StoreLocation.LocalMachine)
