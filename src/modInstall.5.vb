@@ -18,8 +18,8 @@ Partial Public Module modInstall
 		' Grants read access one library at a time, then widens to the Registration and config
 		' folders. Every path hangs off the two folder values read next.
 		Dim sSysdir As String
-		' This reads the same variable as
-		' "SystemDir" in DenyAccessToResources. If the variable is not set, the result is Nothing
+		' This reads the same variable as "SystemDir" in DenyAccessToResources. If the variable
+		' is not set, the result is Nothing
 		' and VB concatenation treats it as empty, so each path below starts at a bare "\", as in
 		' "\ACTIVEDS.DLL".
 		sSysdir = System.Environment.GetEnvironmentVariable("SystemDir")

@@ -2,15 +2,14 @@
 ' ProgId): the COM+ applications and their components' ProgIDs, kept in one file,
 ' %Windir%\Registration\ComPlusCatalog.xml.
 Imports System.Runtime.InteropServices
-Imports System.Xml.Linq
 
 Namespace Global.COMAdmin
 
     <ProgId("COMAdmin.COMAdminCatalog")>
     Public Class COMAdminCatalog
 
-        Public Shared Function CatalogPath() As String
-            Return Path.Combine(Environment.GetEnvironmentVariable("Windir"), "Registration", "ComPlusCatalog.xml")
+        Public Shared Function CatalogPath(Optional ByVal windowsFolder As String = Nothing) As String
+            Return Path.Combine(If(windowsFolder, Environment.GetEnvironmentVariable("Windir")), "Registration", "ComPlusCatalog.xml")
         End Function
 
         ''' <summary>The product's COM+ application "CylaTia" with the components its Bin folder
@@ -21,7 +20,7 @@ Namespace Global.COMAdmin
             For Each component As String In {"MEAIPO", "MEAISM", "MEAIMS"}
                 app.Add(New XElement("component", New XAttribute("progId", "CylaTia." & component & ".1"), New XAttribute("dll", Path.Combine(bin, component & ".DLL"))))
             Next
-            Dim file As String = Path.Combine(StandInMachine.WindowsFolder(root), "Registration", "ComPlusCatalog.xml")
+            Dim file As String = CatalogPath(StandInMachine.WindowsFolder(root))
             Directory.CreateDirectory(Path.GetDirectoryName(file))
             Call New XDocument(New XElement("catalog", app)).Save(file)
         End Sub
@@ -62,18 +61,6 @@ Namespace Global.COMAdmin
                     Throw New COMException("Unknown collection " & mName)
             End Select
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mItems.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Integer) As COMAdminCatalogObject
-            Get
-                Return mItems(index)
-            End Get
-        End Property
 
         Public Function GetCollection(ByVal collectionName As String, ByVal key As String) As COMAdminCatalogCollection
             Return New COMAdminCatalogCollection(collectionName, key)

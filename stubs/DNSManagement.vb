@@ -2,7 +2,6 @@
 ' keeps zones and their host (A) records in one state file under %Windir%
 ' (System32\dns\DNSZones.xml), read back on every call, as the DNS server on this machine would.
 Imports System.Security.Cryptography.X509Certificates
-Imports System.Xml.Linq
 Imports Microsoft.Win32
 
 Namespace Global.CylaTia.Platform

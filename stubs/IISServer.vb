@@ -4,15 +4,14 @@
 ' per-directory settings (anonymous user, default documents, session state, authorization) in
 ' <location> elements. InstantiateManager reads it; CommitChanges writes it back.
 Imports System.Net
-Imports System.Xml.Linq
 
 Namespace Global.CylaTia.Administration.Web.Servers
 
     Public Class WebServerManagerFactory
         Implements IWebServerManagerFactory
 
-        Public Shared Function ConfigurationPath() As String
-            Return Path.Combine(Environment.GetEnvironmentVariable("Windir"), "System32", "inetsrv", "config", "applicationHost.config")
+        Public Shared Function ConfigurationPath(Optional ByVal windowsFolder As String = Nothing) As String
+            Return Path.Combine(If(windowsFolder, Environment.GetEnvironmentVariable("Windir")), "System32", "inetsrv", "config", "applicationHost.config")
         End Function
 
         Public Function InstantiateManager() As IWebServerManager Implements IWebServerManagerFactory.InstantiateManager
@@ -48,7 +47,7 @@ Namespace Global.CylaTia.Administration.Web.Servers
             doc.Root.Element("system.applicationHost").Element("sites").Elements("site").First().Element("application").AddAfterSelf(
                 New XElement("application", New XAttribute("path", "/MEMobile"), New XAttribute("applicationPool", "CylaTiaAppPool"),
                     New XElement("virtualDirectory", New XAttribute("path", "/"), New XAttribute("physicalPath", Path.Combine(bin, "NetMobile")))))
-            Dim config As String = Path.Combine(windows, "System32", "inetsrv", "config", "applicationHost.config")
+            Dim config As String = ConfigurationPath(windows)
             Directory.CreateDirectory(Path.GetDirectoryName(config))
             doc.Save(config)
 
@@ -81,11 +80,12 @@ Namespace Global.CylaTia.Administration.Web.Servers
             Global.COMAdmin.COMAdminCatalog.Seed(root)
         End Sub
 
-        Private Shared Function SiteElement(ByVal name As String, ByVal id As String, ByVal physicalPath As String, ByVal pool As String, ByVal binding As String) As XElement
+        ''' <summary>A site with its root application; binding Nothing for none.</summary>
+        Friend Shared Function SiteElement(ByVal name As String, ByVal id As String, ByVal physicalPath As String, ByVal pool As String, ByVal binding As String) As XElement
             Return New XElement("site", New XAttribute("name", name), New XAttribute("id", id),
                 New XElement("application", New XAttribute("path", "/"), New XAttribute("applicationPool", pool),
                     New XElement("virtualDirectory", New XAttribute("path", "/"), New XAttribute("physicalPath", physicalPath))),
-                New XElement("bindings", New XElement("binding", New XAttribute("protocol", "http"), New XAttribute("bindingInformation", binding))))
+                New XElement("bindings", If(binding Is Nothing, Nothing, New XElement("binding", New XAttribute("protocol", "http"), New XAttribute("bindingInformation", binding)))))
         End Function
 
         Private Shared Function IsapiElement(ByVal file As String, ByVal description As String, ByVal allowed As Boolean) As XElement
@@ -177,10 +177,7 @@ Namespace Global.CylaTia.Administration.Web.Servers
             For Each site As IWebSite In mSites.Values
                 id = Math.Max(id, CInt(site.Identifier) + 1)
             Next
-            Dim element As New XElement("site", New XAttribute("name", name), New XAttribute("id", CStr(id)),
-                New XElement("application", New XAttribute("path", "/"), New XAttribute("applicationPool", applicationPool),
-                    New XElement("virtualDirectory", New XAttribute("path", "/"), New XAttribute("physicalPath", physicalPath))),
-                New XElement("bindings"))
+            Dim element As XElement = WebServerManagerFactory.SiteElement(name, CStr(id), physicalPath, applicationPool, Nothing)
             Section("system.applicationHost/sites").Add(element)
             Dim newSite As New WebSite(Me, element)
             mSites(name) = newSite
@@ -340,18 +337,10 @@ Namespace Global.CylaTia.Administration.Web.Servers
             app.OwnElement.Remove()
         End Sub
 
-        Public ReadOnly Property AllowedUsers As ICollection(Of String) Implements IWebSite.AllowedUsers
-            Get
-                Dim rules As XElement = mManager.Location(Name, "system.webServer/security/authorization", False)
-                If rules Is Nothing Then Return New List(Of String)
-                Return rules.Elements("add").Select(Function(r) r.@users).ToList()
-            End Get
-        End Property
-
         Public Sub AllowUser(ByVal account As String) Implements IWebSite.AllowUser
-            If AllowedUsers.Contains(account, StringComparer.OrdinalIgnoreCase) Then Exit Sub
-            mManager.Location(Name, "system.webServer/security/authorization", True).Add(
-                New XElement("add", New XAttribute("accessType", "Allow"), New XAttribute("users", account)))
+            Dim rules As XElement = mManager.Location(Name, "system.webServer/security/authorization", True)
+            If rules.Elements("add").Any(Function(r) String.Equals(r.@users, account, StringComparison.OrdinalIgnoreCase)) Then Exit Sub
+            rules.Add(New XElement("add", New XAttribute("accessType", "Allow"), New XAttribute("users", account)))
         End Sub
     End Class
 

@@ -29,10 +29,10 @@ Namespace Global.CylaTia.StandIns
         ''' Windows registry keys the installer sets permissions on.
         ''' </summary>
         Public Shared Sub Seed(ByVal root As String)
-            Dim state As New System.Xml.Linq.XElement("security",
-                New System.Xml.Linq.XElement("volume", New System.Xml.Linq.XAttribute("root", Path.GetPathRoot(root).Substring(0, 1) & ":\"), New System.Xml.Linq.XAttribute("type", "NTFS")))
+            Dim state As New XElement("security",
+                New XElement("volume", New XAttribute("root", Path.GetPathRoot(root).Substring(0, 1) & ":\"), New XAttribute("type", "NTFS")))
             For Each group As String In {"Administrators", "Users", "IIS_IUSRS", "Performance Monitor Users"}
-                state.Add(New System.Xml.Linq.XElement("group", New System.Xml.Linq.XAttribute("name", group)))
+                state.Add(New XElement("group", New XAttribute("name", group)))
             Next
             Dim bin As String = Path.Combine(StandInMachine.ProductFolder(root), "Bin")
             For Each service As String In {"MEMTAS", "MESMTPCS", "MEPOPS", "MEIMAPS", "MELCS", "MEPOCS", "MEPOPCS", "MEPTRCS", "MESMSCS", "MERADMS", "MELDAPS", "MEHTTPMS"}
@@ -53,17 +53,17 @@ Namespace Global.CylaTia.StandIns
             End Using
         End Sub
 
-        Private Shared Function ServiceElement(ByVal name As String, ByVal image As String, ByVal account As String) As System.Xml.Linq.XElement
-            Return New System.Xml.Linq.XElement("service", New System.Xml.Linq.XAttribute("name", name), New System.Xml.Linq.XAttribute("image", image), New System.Xml.Linq.XAttribute("account", account), New System.Xml.Linq.XAttribute("password", ""))
+        Private Shared Function ServiceElement(ByVal name As String, ByVal image As String, ByVal account As String) As XElement
+            Return New XElement("service", New XAttribute("name", name), New XAttribute("image", image), New XAttribute("account", account), New XAttribute("password", ""))
         End Function
 
-        Private Shared Function Load() As System.Xml.Linq.XElement
+        Private Shared Function Load() As XElement
             Dim file As String = StateFile()
-            If System.IO.File.Exists(file) Then Return System.Xml.Linq.XElement.Load(file)
-            Return New System.Xml.Linq.XElement("security")
+            If System.IO.File.Exists(file) Then Return XElement.Load(file)
+            Return New XElement("security")
         End Function
 
-        Private Shared Sub Save(ByVal state As System.Xml.Linq.XElement)
+        Private Shared Sub Save(ByVal state As XElement)
             Dim file As String = StateFile()
             Directory.CreateDirectory(Path.GetDirectoryName(file))
             state.Save(file)
@@ -73,7 +73,7 @@ Namespace Global.CylaTia.StandIns
             Return String.Equals(a, b, StringComparison.OrdinalIgnoreCase)
         End Function
 
-        Private Shared Function Find(ByVal state As System.Xml.Linq.XElement, ByVal kind As String, ByVal name As String) As System.Xml.Linq.XElement
+        Private Shared Function Find(ByVal state As XElement, ByVal kind As String, ByVal name As String) As XElement
             Return state.Elements(kind).FirstOrDefault(Function(e) Same(e.@name, name))
         End Function
 
@@ -100,18 +100,18 @@ Namespace Global.CylaTia.StandIns
         End Function
 
         Public Shared Function AddUser(ByVal name As String, ByVal password As String, ByVal fullName As String, ByVal comment As String) As Integer
-            Dim state As System.Xml.Linq.XElement = Load()
+            Dim state As XElement = Load()
             name = AccountName(name)
             If Find(state, "account", name) IsNot Nothing Then Return NERR_UserExists
-            state.Add(New System.Xml.Linq.XElement("account", New System.Xml.Linq.XAttribute("name", name), New System.Xml.Linq.XAttribute("password", password),
-                                   New System.Xml.Linq.XAttribute("fullName", fullName), New System.Xml.Linq.XAttribute("comment", comment)))
+            state.Add(New XElement("account", New XAttribute("name", name), New XAttribute("password", password),
+                                   New XAttribute("fullName", fullName), New XAttribute("comment", comment)))
             Save(state)
             Return 0
         End Function
 
         Public Shared Function SetPassword(ByVal name As String, ByVal password As String) As Integer
-            Dim state As System.Xml.Linq.XElement = Load()
-            Dim account As System.Xml.Linq.XElement = Find(state, "account", AccountName(name))
+            Dim state As XElement = Load()
+            Dim account As XElement = Find(state, "account", AccountName(name))
             If account Is Nothing Then Return NERR_UserNotFound
             account.@password = password
             Save(state)
@@ -119,29 +119,29 @@ Namespace Global.CylaTia.StandIns
         End Function
 
         Public Shared Function AddGroup(ByVal name As String) As Integer
-            Dim state As System.Xml.Linq.XElement = Load()
+            Dim state As XElement = Load()
             If Find(state, "group", name) IsNot Nothing Then Return ERROR_ALIAS_EXISTS
-            state.Add(New System.Xml.Linq.XElement("group", New System.Xml.Linq.XAttribute("name", name)))
+            state.Add(New XElement("group", New XAttribute("name", name)))
             Save(state)
             Return 0
         End Function
 
         Public Shared Function AddGroupMember(ByVal group As String, ByVal member As String) As Integer
-            Dim state As System.Xml.Linq.XElement = Load()
-            Dim groupElement As System.Xml.Linq.XElement = Find(state, "group", group)
+            Dim state As XElement = Load()
+            Dim groupElement As XElement = Find(state, "group", group)
             If groupElement Is Nothing Then Return NERR_GroupNotFound
             member = AccountName(member)
             If Find(groupElement, "member", member) IsNot Nothing Then Return ERROR_MEMBER_IN_ALIAS
-            groupElement.Add(New System.Xml.Linq.XElement("member", New System.Xml.Linq.XAttribute("name", member)))
+            groupElement.Add(New XElement("member", New XAttribute("name", member)))
             Save(state)
             Return 0
         End Function
 
         Public Shared Function GrantRight(ByVal account As String, ByVal rightName As String) As Integer
-            Dim state As System.Xml.Linq.XElement = Load()
+            Dim state As XElement = Load()
             account = AccountName(account)
             If Not state.Elements("right").Any(Function(e) Same(e.@account, account) AndAlso e.@name = rightName) Then
-                state.Add(New System.Xml.Linq.XElement("right", New System.Xml.Linq.XAttribute("account", account), New System.Xml.Linq.XAttribute("name", rightName)))
+                state.Add(New XElement("right", New XAttribute("account", account), New XAttribute("name", rightName)))
                 Save(state)
             End If
             Return 0
@@ -155,15 +155,15 @@ Namespace Global.CylaTia.StandIns
         Public Shared Function SetFileAccess(ByVal fileName As String, ByVal account As String, ByVal rights As System.Security.AccessControl.FileSystemRights, ByVal deny As Boolean, ByVal inherit As Boolean, ByVal reset As Boolean) As Integer
             Dim strPath As String = FullPath(fileName)
             If Not System.IO.File.Exists(strPath) AndAlso Not Directory.Exists(strPath) Then Return ERROR_FILE_NOT_FOUND
-            Dim state As System.Xml.Linq.XElement = Load()
+            Dim state As XElement = Load()
             account = AccountName(account)
             Dim strType As String = If(deny, "deny", "allow")
             Dim entries = state.Elements("file").Where(Function(e) Same(e.@account, account) AndAlso e.@type = strType)
             If reset Then entries.Where(Function(e) Same(e.@path, strPath) OrElse IsBelow(e.@path, strPath)).Remove()
-            Dim entry As System.Xml.Linq.XElement = entries.FirstOrDefault(Function(e) Same(e.@path, strPath))
+            Dim entry As XElement = entries.FirstOrDefault(Function(e) Same(e.@path, strPath))
             If entry Is Nothing Then
-                state.Add(New System.Xml.Linq.XElement("file", New System.Xml.Linq.XAttribute("path", strPath), New System.Xml.Linq.XAttribute("account", account), New System.Xml.Linq.XAttribute("type", strType),
-                                       New System.Xml.Linq.XAttribute("rights", CInt(rights)), New System.Xml.Linq.XAttribute("inherit", inherit)))
+                state.Add(New XElement("file", New XAttribute("path", strPath), New XAttribute("account", account), New XAttribute("type", strType),
+                                       New XAttribute("rights", CInt(rights)), New XAttribute("inherit", inherit)))
             Else
                 entry.@rights = CStr(CInt(entry.@rights) Or CInt(rights))
                 entry.@inherit = CStr(CBool(entry.@inherit) Or inherit)
@@ -178,7 +178,7 @@ Namespace Global.CylaTia.StandIns
         Public Shared Function RemoveFileAccess(ByVal fileName As String, ByVal account As String, ByVal deny As Boolean) As Integer
             Dim strPath As String = FullPath(fileName)
             If Not System.IO.File.Exists(strPath) AndAlso Not Directory.Exists(strPath) Then Return ERROR_FILE_NOT_FOUND
-            Dim state As System.Xml.Linq.XElement = Load()
+            Dim state As XElement = Load()
             account = AccountName(account)
             state.Elements("file").Where(Function(e) Same(e.@path, strPath) AndAlso Same(e.@account, account) AndAlso e.@type = If(deny, "deny", "allow")).Remove()
             Save(state)
@@ -197,13 +197,13 @@ Namespace Global.CylaTia.StandIns
         ''' </summary>
         Public Shared Function EffectiveFileRights(ByVal account As String, ByVal fileName As String, ByVal includeInherited As Boolean) As System.Security.AccessControl.FileSystemRights
             Dim strPath As String = FullPath(fileName)
-            Dim state As System.Xml.Linq.XElement = Load()
+            Dim state As XElement = Load()
             account = AccountName(account)
             Dim principals As New List(Of String) From {account}
             principals.AddRange(state.Elements("group").Where(Function(g) Find(g, "member", account) IsNot Nothing).Select(Function(g) g.@name))
             Dim lngAllowed As Integer = 0
             Dim lngDenied As Integer = 0
-            For Each entry As System.Xml.Linq.XElement In state.Elements("file")
+            For Each entry As XElement In state.Elements("file")
                 If Not principals.Any(Function(p) Same(p, entry.@account)) Then Continue For
                 If Same(entry.@path, strPath) OrElse (includeInherited AndAlso CBool(entry.@inherit) AndAlso IsBelow(strPath, entry.@path)) Then
                     If entry.@type = "deny" Then lngDenied = lngDenied Or CInt(entry.@rights) Else lngAllowed = lngAllowed Or CInt(entry.@rights)
@@ -222,11 +222,11 @@ Namespace Global.CylaTia.StandIns
                     If key Is Nothing Then Return ERROR_FILE_NOT_FOUND
                 End Using
             End Using
-            Dim state As System.Xml.Linq.XElement = Load()
+            Dim state As XElement = Load()
             account = AccountName(account)
-            Dim entry As System.Xml.Linq.XElement = state.Elements("key").FirstOrDefault(Function(e) Same(e.@path, keyName) AndAlso Same(e.@account, account))
+            Dim entry As XElement = state.Elements("key").FirstOrDefault(Function(e) Same(e.@path, keyName) AndAlso Same(e.@account, account))
             If entry Is Nothing Then
-                state.Add(New System.Xml.Linq.XElement("key", New System.Xml.Linq.XAttribute("path", keyName), New System.Xml.Linq.XAttribute("account", account), New System.Xml.Linq.XAttribute("access", access)))
+                state.Add(New XElement("key", New XAttribute("path", keyName), New XAttribute("account", account), New XAttribute("access", access)))
             ElseIf entry.@access <> "full" Then
                 entry.@access = access
             End If
@@ -238,7 +238,7 @@ Namespace Global.CylaTia.StandIns
         ''' The file system of a volume ("C:\"-style root), or "" for a volume this machine lacks.
         ''' </summary>
         Public Shared Function VolumeType(ByVal root As String) As String
-            Dim volume As System.Xml.Linq.XElement = Load().Elements("volume").FirstOrDefault(Function(e) Same(e.@root, root))
+            Dim volume As XElement = Load().Elements("volume").FirstOrDefault(Function(e) Same(e.@root, root))
             Return If(volume Is Nothing, "", volume.@type)
         End Function
 
@@ -250,8 +250,8 @@ Namespace Global.CylaTia.StandIns
         End Function
 
         Public Shared Function SetServiceLogon(ByVal name As String, ByVal account As String, ByVal password As String) As Integer
-            Dim state As System.Xml.Linq.XElement = Load()
-            Dim service As System.Xml.Linq.XElement = Find(state, "service", name)
+            Dim state As XElement = Load()
+            Dim service As XElement = Find(state, "service", name)
             If service Is Nothing Then Return ERROR_SERVICE_DOES_NOT_EXIST
             service.@account = account
             service.@password = password

@@ -34,8 +34,6 @@ Namespace Global.CylaTia.Administration.Web.Servers
         ReadOnly Property Applications As ICollection(Of IApplication)
         Function AddApplication(ByVal path As String, ByVal physicalPath As String, ByVal isApplication As Boolean, ByVal applicationPool As String) As IApplication
         Sub RemoveApplication(ByVal application As IApplication)
-        ''' <summary>Accounts allowed by the site's authorization rules.</summary>
-        ReadOnly Property AllowedUsers As ICollection(Of String)
         Sub AllowUser(ByVal account As String)
     End Interface
 

@@ -344,8 +344,9 @@ Namespace Global.CylaTia.Installation
         Public Sub SetAllWebSiteVirtualDirectoryPaths(ByVal ApplicationAlias As String, ByVal NETVersion As String)
             Dim strFolder As String = WebAppColumn(ApplicationAlias, 2)
             Using manager As IWebServerManager = GetWebServerManagerFactory().InstantiateManager()
-                If FindApplications(manager, ApplicationAlias, True).Count = 0 Then LogActivity(0, "No web directory " & ApplicationAlias & " on any web site")
-                For Each application As IApplication In FindApplications(manager, ApplicationAlias, True)
+                Dim applications As List(Of IApplication) = FindApplications(manager, ApplicationAlias, True)
+                If applications.Count = 0 Then LogActivity(0, "No web directory " & ApplicationAlias & " on any web site")
+                For Each application As IApplication In applications
                     If Len(strFolder) > 0 Then application.PhysicalPath = GetApplicationDirectory(strFolder)
                     If Len(NETVersion) > 0 And application.IsApplication Then application.FrameworkVersion = NETVersion
                     LogActivity(0, Describe(application) & " points at " & application.PhysicalPath & If(Len(NETVersion) > 0, " (.NET " & NETVersion & ")", ""))
@@ -360,8 +361,9 @@ Namespace Global.CylaTia.Installation
                 Exit Sub
             End If
             Using manager As IWebServerManager = GetWebServerManagerFactory().InstantiateManager()
-                If FindApplications(manager, ApplicationAlias, True).Count = 0 Then LogActivity(0, "No web directory " & ApplicationAlias & " on any web site")
-                For Each application As IApplication In FindApplications(manager, ApplicationAlias, True).Where(Function(a) a.IsApplication)
+                Dim applications As List(Of IApplication) = FindApplications(manager, ApplicationAlias, True)
+                If applications.Count = 0 Then LogActivity(0, "No web directory " & ApplicationAlias & " on any web site")
+                For Each application As IApplication In applications.Where(Function(a) a.IsApplication)
                     application.FrameworkVersion = NETVersion
                     LogActivity(0, Describe(application) & " runs .NET " & NETVersion)
                 Next
