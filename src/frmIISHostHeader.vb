@@ -115,6 +115,7 @@ Partial Friend Class frmIISHostHeader
 		Select Case FormMode
 			Case fmMode_Add
 				cboIPAddress.Text = GetIPAddressDisplayValue("")
+				TxtHostName.Text = ""
 				TxtHostName.Enabled = True
 				txtPort.Enabled = True
 				txtPort.Text = 80

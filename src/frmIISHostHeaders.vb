@@ -24,7 +24,8 @@ Friend Class frmIISHostHeaders
 		Me.Close()
 	End Sub
 	
-	Private Sub cmdRemove_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdRemove.Click
+	' A double-click on a row opens the same dialog to edit that binding.
+	Private Sub cmdRemove_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdRemove.Click, lvHosts.DoubleClick
 
 		frmIISHostHeader.hostname = lvHosts.FocusedItem.Text
         ' The list shows the display form of the address, so it is converted back to the data form
@@ -33,9 +34,9 @@ Friend Class frmIISHostHeaders
         ' Round-trips the port text through an integer, which throws if the cell is not numeric.
         frmIISHostHeader.Port = CStr(CInt(lvHosts.FocusedItem.SubItems(2).Text))
         frmIISHostHeader.MEAppName = MEAppName
-        frmIISHostHeader.FormMode = MeeformMode.Delete
+        frmIISHostHeader.FormMode = If(eventSender Is lvHosts, MeeformMode.Edit, MeeformMode.Delete)
 
-		'User wants to delete the selected item
+		'User wants to edit or delete the selected item
 		frmIISHostHeader.ShowDialog()
         If frmIISHostHeader.Result = MEresult.Success Then
             ListHostHeaders()

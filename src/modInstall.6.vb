@@ -338,7 +338,7 @@ Partial Public Module modInstall
                         gCurrentWebSiteIdentifier = ""
                     End Try
                 Else
-                    gCurrentWebSiteIdentifier = GetRegistryString("SOFTWARE\Mail Enable\Stats Enable\Services\WebStats", "SiteId", 0)
+                    gCurrentWebSiteIdentifier = GetRegistryString("SOFTWARE\CylaTia\Stats Enable\Services\WebStats", "SiteId", 0)
 
                     ' The picker is shown only when the stored SiteId is unset or no longer names
                     ' an existing site.
@@ -410,7 +410,7 @@ Partial Public Module modInstall
                     LogActivity(0, "Updating registry")
                     ' SiteId is written last, so a later interactive run skips the picker only
                     ' after the site was fully configured.
-                    UpdateKey(HKEY_LOCAL_MACHINE, "SOFTWARE\Mail Enable\Stats Enable\Services\WebStats", "SiteId", gCurrentWebSiteIdentifier, 1, 0)
+                    UpdateKey(HKEY_LOCAL_MACHINE, "SOFTWARE\CylaTia\Stats Enable\Services\WebStats", "SiteId", gCurrentWebSiteIdentifier, 1, 0)
 
                 End If
 
@@ -431,7 +431,11 @@ Partial Public Module modInstall
 
 
     Public Function GetNativeSystemDirectory() As String
-        Dim installDirectory As New DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.System))
+        Dim strSystem As String = Environment.GetFolderPath(Environment.SpecialFolder.System)
+        ' Where the system folder is not reported (""), the SystemDir setting names it, as in
+        ' GrantSystemReadAccess.
+        If strSystem = "" Then strSystem = System.Environment.GetEnvironmentVariable("SystemDir")
+        Dim installDirectory As New DirectoryInfo(strSystem)
 
         ' A 4-byte IntPtr means a 32-bit process. On 32-bit Windows no Sysnative folder exists, so
         ' System32 is kept.

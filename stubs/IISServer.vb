@@ -184,6 +184,17 @@ Namespace Global.CylaTia.Administration.Web.Servers
             Return newSite
         End Function
 
+        ''' <summary>Removes the site, its applications and the settings of its locations.</summary>
+        Public Sub RemoveSite(ByVal name As String) Implements IWebServerManager.RemoveSite
+            Dim site As IWebSite = Nothing
+            If mSites.TryGetValue(name, site) Then
+                DirectCast(site, WebSite).Element.Remove()
+                mSites.Remove(name)
+                Doc.Root.Elements("location").Where(Function(l) String.Equals(l.@path, name, StringComparison.OrdinalIgnoreCase) OrElse
+                                                        l.@path.StartsWith(name & "/", StringComparison.OrdinalIgnoreCase)).Remove()
+            End If
+        End Sub
+
         Public ReadOnly Property ApplicationPools As IDictionary(Of String, IApplicationPool) Implements IWebServerManager.ApplicationPools
             Get
                 Return mPools
@@ -237,12 +248,12 @@ Namespace Global.CylaTia.Administration.Web.Servers
         Implements IWebSite
 
         Private ReadOnly mManager As WebServerManager
-        Private ReadOnly mElement As XElement
+        Friend ReadOnly Element As XElement
         Private ReadOnly mBindings As New List(Of IBinding)
 
         Public Sub New(ByVal manager As WebServerManager, ByVal element As XElement)
             mManager = manager
-            mElement = element
+            Me.Element = element
             For Each binding As XElement In manager.Section("bindings", element).Elements("binding")
                 mBindings.Add(New Binding(binding))
             Next
@@ -262,13 +273,13 @@ Namespace Global.CylaTia.Administration.Web.Servers
 
         Public ReadOnly Property Identifier As String Implements IWebSite.Identifier
             Get
-                Return mElement.@id
+                Return Element.@id
             End Get
         End Property
 
         Public ReadOnly Property Name As String Implements IWebSite.Name
             Get
-                Return mElement.@name
+                Return Element.@name
             End Get
         End Property
 
@@ -279,7 +290,7 @@ Namespace Global.CylaTia.Administration.Web.Servers
         End Property
 
         Private Sub AddBindingElement(ByVal element As XElement)
-            mManager.Section("bindings", mElement).Add(element)
+            mManager.Section("bindings", Me.Element).Add(element)
             mBindings.Add(New Binding(element))
         End Sub
 
@@ -309,7 +320,7 @@ Namespace Global.CylaTia.Administration.Web.Servers
         Public ReadOnly Property Applications As ICollection(Of IApplication) Implements IWebSite.Applications
             Get
                 Dim list As New List(Of IApplication)
-                For Each app As XElement In mElement.Elements("application")
+                For Each app As XElement In Element.Elements("application")
                     list.Add(New WebApplication(Me, app, Nothing))
                     For Each vdir As XElement In app.Elements("virtualDirectory").Where(Function(v) v.@path <> "/")
                         list.Add(New WebApplication(Me, app, vdir))
@@ -323,10 +334,10 @@ Namespace Global.CylaTia.Administration.Web.Servers
             Dim vdir As New XElement("virtualDirectory", New XAttribute("path", If(isApplication, "/", appPath)), New XAttribute("physicalPath", physicalPath))
             If isApplication Then
                 Dim app As New XElement("application", New XAttribute("path", appPath), New XAttribute("applicationPool", If(applicationPool, "")), vdir)
-                mElement.Elements("application").Last().AddAfterSelf(app)
+                Element.Elements("application").Last().AddAfterSelf(app)
                 Return New WebApplication(Me, app, Nothing)
             End If
-            Dim rootApp As XElement = mElement.Elements("application").First(Function(a) a.@path = "/")
+            Dim rootApp As XElement = Element.Elements("application").First(Function(a) a.@path = "/")
             rootApp.Add(vdir)
             Return New WebApplication(Me, rootApp, vdir)
         End Function
@@ -542,12 +553,6 @@ Namespace Global.CylaTia.Administration.Web.Servers
             Set(ByVal value As String)
                 Element.SetAttributeValue("managedRuntimeVersion", value)
             End Set
-        End Property
-
-        Public ReadOnly Property IdentityUserName As String Implements IApplicationPool.IdentityUserName
-            Get
-                Return If(ProcessModel.@userName, "")
-            End Get
         End Property
 
         Public Sub SetIdentity(ByVal userName As String, ByVal password As String) Implements IApplicationPool.SetIdentity

@@ -89,14 +89,23 @@ Namespace Global.CylaTia.StandIns
         End Function
 
         ''' <summary>
-        ''' A Windows-style path on this machine: backslashes become the separator, no trailing one
-        ''' ("" stays "", a path that exists nowhere).
+        ''' A Windows-style path on this machine: backslashes become the separator, no trailing one,
+        ''' and each folder and file is found ignoring case, as NTFS does, and named as it stands on
+        ''' disk ("" stays "", a path that exists nowhere).
         ''' </summary>
         Public Shared Function FullPath(ByVal fileName As String) As String
             If String.IsNullOrEmpty(fileName) Then Return ""
             Dim strPath As String = Path.GetFullPath(fileName.Replace("\"c, Path.DirectorySeparatorChar))
             If strPath.Length > 1 Then strPath = strPath.TrimEnd(Path.DirectorySeparatorChar)
-            Return strPath
+            Dim strFound As String = Path.GetPathRoot(strPath)
+            For Each strPart As String In strPath.Substring(strFound.Length).Split(Path.DirectorySeparatorChar)
+                Dim strNext As String = Path.Combine(strFound, strPart)
+                If Not System.IO.File.Exists(strNext) AndAlso Not Directory.Exists(strNext) AndAlso Directory.Exists(strFound) Then
+                    strNext = If(Directory.EnumerateFileSystemEntries(strFound).FirstOrDefault(Function(e) Same(Path.GetFileName(e), strPart)), strNext)
+                End If
+                strFound = strNext
+            Next
+            Return strFound
         End Function
 
         Public Shared Function AddUser(ByVal name As String, ByVal password As String, ByVal fullName As String, ByVal comment As String) As Integer

@@ -50,9 +50,10 @@ Public Module StandInMachine
         Dim product As String = ProductFolder(root)
         Dim bin As String = Path.Combine(product, "Bin")
         Dim data As String = Path.Combine(product, "Data")
-        For Each app As String In {"NetWebMail", "NetWebAdmin", "NetMobile", "NetProtocol", "WebStats"}
-            Directory.CreateDirectory(Path.Combine(bin, app))
+        For Each app As String In {"NetWebMail", "NetWebAdmin", "NetMobile", "NetProtocol"}
+            Directory.CreateDirectory(Path.Combine(bin, app, "Skins"))
         Next
+        Directory.CreateDirectory(Path.Combine(bin, "WebStats"))
         Directory.CreateDirectory(Path.Combine(bin, "NetWebMail", "Mondo", "lang", "sys", "forms"))
         Directory.CreateDirectory(Path.Combine(product, "LDAP"))
         For Each folderName As String In {"Postoffices", "Queues", "Config", "Logging", "BadMail", "Spam"}

@@ -15,6 +15,7 @@ Namespace Global.CylaTia.Administration.Web.Servers
         Function GetArbitrarySiteByName(ByVal name As String) As IWebSite
         Sub CommitChanges()
         Function AddSite(ByVal name As String, ByVal physicalPath As String, ByVal applicationPool As String) As IWebSite
+        Sub RemoveSite(ByVal name As String)
         ReadOnly Property ApplicationPools As IDictionary(Of String, IApplicationPool)
         Function AddApplicationPool(ByVal name As String) As IApplicationPool
         Sub RemoveApplicationPool(ByVal name As String)
@@ -61,7 +62,6 @@ Namespace Global.CylaTia.Administration.Web.Servers
     Public Interface IApplicationPool
         ReadOnly Property Name As String
         Property ManagedRuntimeVersion As String
-        ReadOnly Property IdentityUserName As String
         Sub SetIdentity(ByVal userName As String, ByVal password As String)
         ''' <summary>"Started" or "Stopped".</summary>
         Property State As String

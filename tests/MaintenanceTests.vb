@@ -160,28 +160,30 @@ Public Class MaintenanceTests
         Assert.Contains("Patches applied", log)
     End Sub
 
-    ' C10: REMOVE takes off the web directories on their stored sites, their SiteIds and both app
-    ' pools; a web directory whose SiteId is not stored (MEMobile here) stays.
+    ' C10: REMOVE takes off the web directories on their stored sites, their SiteIds, the sites the
+    ' installs made and both app pools (MEStats from the WebStats key that its install writes); a web
+    ' directory whose SiteId is not stored (MEMobile here) stays, and a second REMOVE changes nothing.
     <Fact>
     Public Sub CommandLineRemoveTakesOffWebApplications()
         TestMachine.Fresh()
-        For Each strAlias As String In {"MEWebMail", "MEAdmin"}
-            CreateWebDirectory("1", strAlias, ProductPath("Bin"), True, "CylaTiaAppPool")
+        For Each app As String In {"NETWEBMAIL", "NETWEBADMIN", "WEBSTATS"}
+            RunProgram("secret123", app, "/S")
         Next
-        CreateNewAppPool("CylaTiaAppPool", "IME_ADMIN", "secret123", "")
-        CreateNewAppPool("CylaTiaEASPool", "IME_ADMIN", "secret123", "")
-        UpdateKey(HKEY_LOCAL_MACHINE, StandInMachine.ProductKey & "\Services\WebMail", "SiteId", "1", REG_SZ, 0)
-        UpdateKey(HKEY_LOCAL_MACHINE, StandInMachine.ProductKey & "\Services\WebAdmin", "SiteId", "1", REG_SZ, 0)
         RunProgram("secret123", "REMOVE")
-        Dim config As String = File.ReadAllText(Path.Combine(Environment.GetEnvironmentVariable("Windir"), "System32", "inetsrv", "config", "applicationHost.config"))
-        Assert.DoesNotContain("/MEWebMail""", config)
-        Assert.DoesNotContain("/MEAdmin""", config)
+        Dim configPath As String = Path.Combine(Environment.GetEnvironmentVariable("Windir"), "System32", "inetsrv", "config", "applicationHost.config")
+        Dim config As String = File.ReadAllText(configPath)
+        For Each name As String In {"/MEWebMail""", "/MEAdmin""", "/MEStats""", "CylaTia WebMail", "CylaTia Admin"}
+            Assert.DoesNotContain(name, config)
+        Next
         Assert.Contains("/MEMobile""", config)
         Assert.False(AppPoolExists("CylaTiaAppPool"))
         Assert.False(AppPoolExists("CylaTiaEASPool"))
         Assert.Null(ProductValue("Services\WebMail", "SiteId"))
         Assert.Null(ProductValue("Services\WebAdmin", "SiteId"))
+        Assert.Null(Microsoft.Win32.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\CylaTia\Stats Enable\Services\WebStats", "SiteId", Nothing))
         Assert.Contains("No SiteId stored for MEMobile", ReadLog())
+        RunProgram("secret123", "REMOVE")
+        Assert.Equal(config, File.ReadAllText(configPath))
     End Sub
 
 End Class

@@ -7,6 +7,9 @@ Imports CylaTia.StandIns
 ''' </summary>
 Public Class SecurityTests
 
+    ''' <summary>The password window, matched by the end of its title.</summary>
+    Private Const PasswordsTitle As String = "System Account Passwords"
+
     Private Shared ReadOnly Excluded As String() = {"MEMTAS", "MELCS", "MEPOPCS", "MEPTRCS", "MEPOCS", "MESMSCS", "MERADMS"}
 
     Private Shared Function State() As System.Xml.Linq.XElement
@@ -72,7 +75,7 @@ Public Class SecurityTests
             Sub()
                 For Each f As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().ToList()
                     If f Is main OrElse TypeOf f Is LanreFen.frmWait OrElse Not f.Visible OrElse Not answered.Add(f) Then Continue For
-                    titles.Add(f.Text)
+                    titles.Add(If(f.Text.EndsWith(PasswordsTitle), PasswordsTitle, f.Text))
                     If pending.Count = 0 Then f.Close() : Continue For
                     Dim answer As String = pending.Dequeue()
                     Dim input = f.Controls.OfType(Of System.Windows.Forms.TextBox)().FirstOrDefault()
@@ -113,7 +116,7 @@ Public Class SecurityTests
         Dim main = OpenMainWindow()
         Try
             Dim titles = Execute(main, 0, "password1", "No", "OK")
-            Assert.Equal({"MailEnable System Account Passwords", "Reset Post Office Permissions", "Operation Status"}, titles.ToArray())
+            Assert.Equal({PasswordsTitle, "Reset Post Office Permissions", "Operation Status"}, titles.ToArray())
         Finally
             main.Dispose()
         End Try
@@ -139,8 +142,8 @@ Public Class SecurityTests
         FreshMachine()
         Dim main = OpenMainWindow()
         Try
-            Assert.Equal({"MailEnable System Account Passwords", "Error"}, Execute(main, 0, "pass123", "OK").ToArray())
-            Assert.Equal({"MailEnable System Account Passwords"}, Execute(main, 0, "").ToArray())
+            Assert.Equal({PasswordsTitle, "Error"}, Execute(main, 0, "pass123", "OK").ToArray())
+            Assert.Equal({PasswordsTitle}, Execute(main, 0, "").ToArray())
         Finally
             main.Dispose()
         End Try

@@ -27,6 +27,12 @@ Public Class WebTests
         End Using
     End Function
 
+    ''' <summary>The user the app pool runs as, read from applicationHost.config.</summary>
+    Private Function PoolIdentity(ByVal name As String) As String
+        Dim config As XDocument = XDocument.Load(WebServerManagerFactory.ConfigurationPath())
+        Return config.Descendants("applicationPools").Elements("add").Single(Function(p) p.@name = name).Element("processModel").@userName
+    End Function
+
     Private Function Hosts(ByVal site As String) As List(Of String)
         Using m As IWebServerManager = Manager()
             Return m.Sites(site).Bindings.Select(Function(b) b.Host & ":" & b.EndPoint.Port).ToList()
@@ -119,7 +125,7 @@ Public Class WebTests
     Public Sub MainWindowReconfiguresWebApplications()
         TestMachine.Fresh()
         Dim answered As List(Of String) = MainWindow(1,
-            [Step](Titled("MailEnable System Account Passwords"), Answer(Pw)),
+            [Step](Function(f) f.Text.EndsWith("System Account Passwords"), Answer(Pw)),
             [Step](Titled("Error"), Ok()),
             [Step](Titled("Select WebMail Web Root"), Sub(f) DirectCast(f, LanreFen.frmSelectWeb).CmdOK.PerformClick()),
             [Step](HostHeadersDialog(), Sub(f) f.Close()),
@@ -128,7 +134,7 @@ Public Class WebTests
             [Step](Titled("Operation Complete"), Ok()))
         Assert.Equal("Operation Complete", answered.Last())
         For Each name As String In {"CylaTiaAppPool", "CylaTiaEASPool"}
-            Assert.Equal("IME_ADMIN", Pool(name).IdentityUserName)
+            Assert.Equal("IME_ADMIN", PoolIdentity(name))
         Next
         For Each appPath As String In {"/MEWebMail", "/MEAdmin", "/MEMobile"}
             Dim app As IApplication = WebDir("Default Web Site", appPath)
@@ -166,7 +172,7 @@ Public Class WebTests
         For Each app As IApplication In {WebDir("Default Web Site", "/MEWebMail"), WebDir("Default Web Site", "/MEAdmin"), WebDir("Default Web Site", "/MEMobile"), WebDir("CylaTia Protocols", "/")}
             Assert.Equal("v2.0.50727", app.FrameworkVersion)
         Next
-        Assert.Equal("IME_ADMIN", Pool("CylaTiaEASPool").IdentityUserName)
+        Assert.Equal("IME_ADMIN", PoolIdentity("CylaTiaEASPool"))
     End Sub
 
     ' C8 with /S: the default site, no dialog; the SiteId is the default site's (needs issue 4).
@@ -213,18 +219,22 @@ Public Class WebTests
         Assert.Equal(1, ProductValue("Services\WebMail", "Virtual Directory"))
     End Sub
 
-    ''' <summary>Changes mail.example.test:8080 to mail2.example.test:8081 in the edit dialog.</summary>
-    Private Sub EditHostHeader(ByVal edit As LanreFen.frmIISHostHeader)
-        edit.MEAppName = "WebMail"
-        edit.FormMode = MeeformMode.Edit
-        edit.hostname = "mail.example.test"
-        edit.IPAddress = ""
-        edit.Port = "8080"
-        WithDialogs(Sub() edit.ShowDialog(), [Step](HostHeaderDialog(), Sub(f)
-                                                                             edit.TxtHostName.Text = "mail2.example.test"
-                                                                             edit.txtPort.Text = "8081"
-                                                                             edit.CmdOK.PerformClick()
-                                                                         End Sub))
+    ''' <summary>Double-clicks the second host header and changes it to mail2.example.test:8081 in
+    ''' the edit dialog that opens.</summary>
+    Private Sub EditHostHeader()
+        WithDialogs(Sub() EnsureWebSiteExists("MEWebMail", Pw, True),
+            [Step](HostHeadersDialog(), Sub(f)
+                                            Dim headers As LanreFen.frmIISHostHeaders = DirectCast(f, LanreFen.frmIISHostHeaders)
+                                            headers.lvHosts.FocusedItem = headers.lvHosts.Items(1)
+                                            GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(headers.lvHosts, {EventArgs.Empty})
+                                        End Sub),
+            [Step](HostHeaderDialog(), Sub(f)
+                                           Dim edit As LanreFen.frmIISHostHeader = DirectCast(f, LanreFen.frmIISHostHeader)
+                                           edit.TxtHostName.Text = "mail2.example.test"
+                                           edit.txtPort.Text = "8081"
+                                           edit.CmdOK.PerformClick()
+                                       End Sub),
+            [Step](HostHeadersDialog(), Sub(f) f.Close()))
     End Sub
 
     ' The host headers dialogs: add (a port that is not a number is refused), edit, remove.
@@ -257,9 +267,7 @@ Public Class WebTests
         Assert.Equal({"(All Unassigned)", "webmail|(All Unassigned)|80", "mail.example.test|(All Unassigned)|8080"}, listed)
         Assert.Equal({"webmail:80", "mail.example.test:8080"}, Hosts("CylaTia WebMail"))
 
-        Using edit As New LanreFen.frmIISHostHeader
-            EditHostHeader(edit)
-        End Using
+        EditHostHeader()
         Assert.Equal({"webmail:80", "mail2.example.test:8081"}, Hosts("CylaTia WebMail"))
 
         WithDialogs(Sub() EnsureWebSiteExists("MEWebMail", Pw, True),
@@ -295,7 +303,7 @@ Public Class WebTests
         RunProgram(Pw, "x", "/AUTO", "/S")
         Assert.Equal("CylaTiaAppPool", WebDir("Default Web Site", "/MEWebMail").ApplicationPool)
         Assert.Equal("CylaTiaAppPool", WebDir("Default Web Site", "/MEAdmin").ApplicationPool)
-        Assert.Equal("IME_ADMIN", Pool("CylaTiaEASPool").IdentityUserName)
+        Assert.Equal("IME_ADMIN", PoolIdentity("CylaTiaEASPool"))
         Assert.Contains("END INSTALLATION - PROTOCOL", ReadLog())
     End Sub
 
@@ -308,7 +316,7 @@ Public Class WebTests
         RunProgram(Pw, "ASPNET")
         Assert.True(ASPXIsAvailable())
         Assert.Equal("v4.0", Pool("CylaTiaAppPool").ManagedRuntimeVersion)
-        Assert.Equal("IME_ADMIN", Pool("CylaTiaAppPool").IdentityUserName)
+        Assert.Equal("IME_ADMIN", PoolIdentity("CylaTiaAppPool"))
         Assert.Contains("targetFramework=""4.0""", File.ReadAllText(ProductPath("Bin", "NetWebAdmin", "web.config")))
         Assert.Equal(0, RunProgram(Pw, "CHECKENV"))
         Assert.Contains("[Password] CHECKENV" & vbCrLf, ReadLog())

@@ -421,6 +421,21 @@ Namespace Global.CylaTia.Installation
             Return 1
         End Function
 
+        ''' <summary>Removes the application's own site that EnsureWebSiteExists makes, when it exists.</summary>
+        Public Function RemoveWebSite(ByVal ApplicationAlias As String) As Integer
+            Dim strSiteName As String = "CylaTia " & AppSiteName(ApplicationAlias)
+            Using manager As IWebServerManager = GetWebServerManagerFactory().InstantiateManager()
+                If Not manager.Sites.ContainsKey(strSiteName) Then
+                    LogActivity(0, "Web site " & strSiteName & " does not exist; nothing removed")
+                    Return 0
+                End If
+                manager.RemoveSite(strSiteName)
+                manager.CommitChanges()
+            End Using
+            LogActivity(0, "Removed web site " & strSiteName)
+            Return 1
+        End Function
+
         ''' <summary>"(All Unassigned)" for no address.</summary>
         Public Function GetIPAddressDisplayValue(ByVal IPAddress As String) As String
             If Len(IPAddress) = 0 Or IPAddress = "0.0.0.0" Then Return "(All Unassigned)"

@@ -82,11 +82,12 @@ Namespace Global.CylaTia.Installation
 
         ''' <summary>
         ''' The uninstall step: each web application's web directory on its stored site and its
-        ''' SiteId, then the two application pools. One failure does not stop the rest.
+        ''' SiteId, the sites made for WebMail and WebAdmin, then the two application pools. One
+        ''' failure does not stop the rest.
         ''' </summary>
         Public Sub RemoveCylaTia()
             Dim strKeys As String() = {ProductKey & "\Services\WebMail", ProductKey & "\Services\WebAdmin", ProductKey & "\Services\Mobile",
-                                       ProductKey & "\Services\Protocol", "SOFTWARE\Mail Enable\Stats Enable\Services\WebStats"}
+                                       ProductKey & "\Services\Protocol", "SOFTWARE\CylaTia\Stats Enable\Services\WebStats"}
             Dim strAliases As String() = {Global.LanreFen.modInstall.gcs_NETWebMailAlias, Global.LanreFen.modInstall.gcs_NETWebAdminAlias,
                                           Global.LanreFen.modInstall.gcs_NetWebMobile, Global.LanreFen.modInstall.gcs_NetProtocol, "MEStats"}
             Dim strSiteId As String
@@ -103,6 +104,13 @@ Namespace Global.CylaTia.Installation
                     DeleteRegistryValue(strKeys(i), "SiteId", 0)
                 Catch ex As Exception
                     LogActivity(0, "Unable to remove " & strAliases(i) & ": " & ex.Message)
+                End Try
+            Next
+            For Each strAlias As String In {Global.LanreFen.modInstall.gcs_NETWebMailAlias, Global.LanreFen.modInstall.gcs_NETWebAdminAlias}
+                Try
+                    RemoveWebSite(strAlias)
+                Catch ex As Exception
+                    LogActivity(0, "Unable to remove the web site of " & strAlias & ": " & ex.Message)
                 End Try
             Next
             For Each strPool As String In {"CylaTiaAppPool", Global.LanreFen.modInstall.gcAppPool_EAS}
