@@ -151,8 +151,10 @@ Namespace Global.CylaTia.Administration.Web.Servers
             Return Section(sectionPath, loc)
         End Function
 
+        ''' <summary>Removes the settings of a location and of the locations below it.</summary>
         Friend Sub RemoveLocation(ByVal locationPath As String)
-            Doc.Root.Elements("location").Where(Function(l) String.Equals(l.@path, locationPath, StringComparison.OrdinalIgnoreCase)).Remove()
+            Doc.Root.Elements("location").Where(Function(l) String.Equals(l.@path, locationPath, StringComparison.OrdinalIgnoreCase) OrElse
+                                                    l.@path.StartsWith(locationPath & "/", StringComparison.OrdinalIgnoreCase)).Remove()
         End Sub
 
         Public ReadOnly Property Sites As IDictionary(Of String, IWebSite) Implements IWebServerManager.Sites
@@ -190,8 +192,7 @@ Namespace Global.CylaTia.Administration.Web.Servers
             If mSites.TryGetValue(name, site) Then
                 DirectCast(site, WebSite).Element.Remove()
                 mSites.Remove(name)
-                Doc.Root.Elements("location").Where(Function(l) String.Equals(l.@path, name, StringComparison.OrdinalIgnoreCase) OrElse
-                                                        l.@path.StartsWith(name & "/", StringComparison.OrdinalIgnoreCase)).Remove()
+                RemoveLocation(name)
             End If
         End Sub
 
