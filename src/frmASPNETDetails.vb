@@ -64,10 +64,11 @@ Friend Class frmASPNETDetails
  End Function
 
  Private Sub cmdApply_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdApply.Click
-  gASPNETVersionSet = True
+  ' With nothing listed nothing is selected, and Apply then sets no version, as Cancel.
+  gASPNETVersionSet = lstVersions.SelectedItem IsNot Nothing
 
   ' Get the version information.
-  Dim arrVersion() As String = lstVersions.SelectedItem.Split(" ".ToCharArray())
+  Dim arrVersion() As String = CStr(lstVersions.SelectedItem & "").Split(" ".ToCharArray())
   ' Any other part count keeps the previous version and platform, while gASPNETVersionSet is still
   ' True.
   If (arrVersion.Length = 2) Then

@@ -208,6 +208,7 @@ Partial Class frmIISHostHeader
 		Me.lblHostName.Name = "lblHostName"
 		Me.CmdOK.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
 		Me.AcceptButton = Me.CmdOK
+		Me.CancelButton = Me.cmdCancel
 		Me.CmdOK.Text = "&OK"
 		Me.CmdOK.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
 		Me.CmdOK.Size = New System.Drawing.Size(81, 25)

@@ -30,11 +30,12 @@ Partial Friend Class frmIISHostHeader
 
     Private Sub CmdOK_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles CmdOK.Click
 
-        ' Result stays 1 even when port validation exits early; the form then stays open.
+        ' Result is 0 again when port validation exits early; the form then stays open.
         Result = 1
 
-        ' IPAddress is replaced from the combo before the lookups below, so Edit and Delete find
-        ' the binding by the address now shown.
+        ' IPAddress is replaced from the combo, so Edit and Delete find the binding by the address
+        ' it had when the form opened, and Edit gives it the address now shown.
+        Dim sOldIPAddress As String = IPAddress
         IPAddress = GetIPAddressDataValue(cboIPAddress.Text)
 
         Dim iNewPort As Int32 = 0
@@ -42,6 +43,7 @@ Partial Friend Class frmIISHostHeader
         If (FormMode = fmMode_Add Or FormMode = fmMode_Edit) Then
             If Not Integer.TryParse(txtPort.Text, iNewPort) Then
                 MsgBox("The port number must be an integer number", MsgBoxStyle.Exclamation, "Error")
+                Result = 0
                 Exit Sub
             End If
         End If
@@ -62,12 +64,13 @@ Partial Friend Class frmIISHostHeader
                             site.AddBinding("http", iNewPort, IPAddress, TxtHostName.Text)
 
                         Case fmMode_Edit
-                            Dim binding As IBinding = site.GetHttpBinding("http", iOldPort, IPAddress, hostname)
+                            Dim binding As IBinding = site.GetHttpBinding("http", iOldPort, sOldIPAddress, hostname)
                             binding.EndPoint.Port = iNewPort
+                            binding.EndPoint.Address = If(IPAddress = "", System.Net.IPAddress.Any, System.Net.IPAddress.Parse(IPAddress))
                             binding.Host = TxtHostName.Text
 
                         Case fmMode_Delete
-                            Dim binding As IBinding = site.GetHttpBinding("http", iOldPort, IPAddress, hostname)
+                            Dim binding As IBinding = site.GetHttpBinding("http", iOldPort, sOldIPAddress, hostname)
                             site.RemoveBinding(binding)
 
                         Case fmMode_View
@@ -83,9 +86,11 @@ Partial Friend Class frmIISHostHeader
 
             Catch ex As System.Runtime.InteropServices.COMException
 
-                ' Only this exact message text is logged; every other COM error is rethrown.
+                ' Only this exact message text is logged, and nothing was saved; every other COM
+                ' error is rethrown.
                 If ex.Message.Contains("The service has not been started.") Then
                     LogActivity(0, String.Format("IIS is not running; it cannot be configured. Detail: {0}", ex.ToString()))
+                    Result = 0
                 Else
                     Throw
                 End If

@@ -65,6 +65,7 @@ Partial Class frmIISHostHeaders
         Me.Name = "frmIISHostHeaders"
         Me.CmdAdd.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
         Me.AcceptButton = Me.CmdAdd
+        Me.CancelButton = Me.cmdCancel
         Me.CmdAdd.Text = "&Add"
         Me.CmdAdd.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.CmdAdd.Size = New System.Drawing.Size(72, 23)

@@ -114,7 +114,7 @@ Partial Class frmSelectWebPlatform
         '
         Me.CmdOK.BackColor = System.Drawing.SystemColors.Control
         Me.CmdOK.Cursor = System.Windows.Forms.Cursors.Default
-        Me.CmdOK.DialogResult = System.Windows.Forms.DialogResult.Cancel
+        Me.CmdOK.DialogResult = System.Windows.Forms.DialogResult.OK
         Me.CmdOK.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.CmdOK.ForeColor = System.Drawing.SystemColors.ControlText
         Me.CmdOK.Location = New System.Drawing.Point(300, 303)
@@ -168,7 +168,7 @@ Partial Class frmSelectWebPlatform
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 14.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.BackColor = System.Drawing.SystemColors.Control
-        Me.CancelButton = Me.CmdOK
+        Me.CancelButton = Me.cmdCancel
         Me.ClientSize = New System.Drawing.Size(474, 334)
         Me.Controls.Add(Me.cmdCancel)
         Me.Controls.Add(Me.FrameWebServer)

@@ -187,7 +187,7 @@ Partial Class frmSelectWeb
 		'
 		Me.CmdOK.BackColor = System.Drawing.SystemColors.Control
 		Me.CmdOK.Cursor = System.Windows.Forms.Cursors.Default
-		Me.CmdOK.DialogResult = System.Windows.Forms.DialogResult.Cancel
+		Me.CmdOK.DialogResult = System.Windows.Forms.DialogResult.OK
 		Me.CmdOK.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
 		Me.CmdOK.ForeColor = System.Drawing.SystemColors.ControlText
 		Me.CmdOK.Location = New System.Drawing.Point(330, 303)
@@ -243,7 +243,7 @@ Partial Class frmSelectWeb
 		Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 14.0!)
 		Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
 		Me.BackColor = System.Drawing.SystemColors.Control
-		Me.CancelButton = Me.CmdOK
+		Me.CancelButton = Me.cmdCancel
 		Me.ClientSize = New System.Drawing.Size(486, 334)
 		Me.Controls.Add(Me.chkConfigureVD)
 		Me.Controls.Add(Me.cmdCancel)

@@ -412,6 +412,7 @@ Partial Module modInstall
             ' Process.Start can return Nothing when the shell reuses a process, in which case this
             ' call throws.
             p.WaitForExit()
+            p.Dispose()
         Else
             psi.UseShellExecute = False
             System.Diagnostics.Process.Start(psi)

@@ -152,7 +152,7 @@ Partial Public Module modInstall
 
           End If
         Catch eWebSettings As Exception
-
+          LogActivity(0, String.Format("Exception reading the WebAdmin web site settings. Detail: {0}", eWebSettings.ToString))
         End Try
       End If
 

@@ -18,11 +18,10 @@ Partial Public Module modInstall
 		' Grants read access one library at a time, then widens to the Registration and config
 		' folders. Every path hangs off the two folder values read next.
 		Dim sSysdir As String
-		' This reads the same variable as "SystemDir" in DenyAccessToResources. If the variable
-		' is not set, the result is Nothing
-		' and VB concatenation treats it as empty, so each path below starts at a bare "\", as in
-		' "\ACTIVEDS.DLL".
-		sSysdir = System.Environment.GetEnvironmentVariable("SystemDir")
+		' The system folder is found as in DenyAccessToResources: where it is not reported (""),
+		' the SystemDir setting names it.
+		sSysdir = Environment.GetFolderPath(Environment.SpecialFolder.System)
+		If sSysdir = "" Then sSysdir = System.Environment.GetEnvironmentVariable("SystemDir")
 		sWindowsDIR = System.Environment.GetEnvironmentVariable("Windir")
 		' The progress message goes up before the long run of ACL calls, so the setup window shows
 		' activity while they run.
@@ -91,47 +90,47 @@ Partial Public Module modInstall
 		' GrantSystemReadAccess, an exception from any call ends the run and leaves the tools
 		' after it untouched.
 		Dim sWindowsDIR As String
-		' This reads the same variable as "SystemDir" in GrantSystemReadAccess, so both subs
-		' always resolve the same system folder. If the way that folder is found changes, change
-		' both places together.
-		sSysdir = System.Environment.GetEnvironmentVariable("SystemDir")
+		' The system folder is found as in GrantSystemReadAccess, so both subs always resolve the
+		' same folder. If the way that folder is found changes, change both places together.
+		sSysdir = Environment.GetFolderPath(Environment.SpecialFolder.System)
+		If sSysdir = "" Then sSysdir = System.Environment.GetEnvironmentVariable("SystemDir")
 		sWindowsDIR = System.Environment.GetEnvironmentVariable("Windir")
 		ShowActivity("CylaTia setup is now explicitly denying access to system management resources.", "Please Wait ...")
-		' Every deny passes the same fixed account name and the same True flag. Adding a tool
-		' means repeating this line with only the file name changed.
-		DenyDirectoryOwnerAccess(sSysdir & "\at.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\explorer.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\cacls.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\command.com", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\cmd.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\cscript.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\debug.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\edlin.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\finger.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\ftp.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\ipconfig.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\krnl386.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\nbstat.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\net.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\net1.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\netsh.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\posix.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\rcp.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\regedt32.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\regini.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\regsvr32.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\rexec.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\rsh.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\runas.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\runonce.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\srvmgr.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\sysedit.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\syskey.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\telnet.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\tftp.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\tracert.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\usrmgr.exe", "IME_SYSTEM", True)
-		DenyDirectoryOwnerAccess(sSysdir & "\wscript.exe", "IME_SYSTEM", True)
+		' Every deny passes the named account and the same True flag. Adding a tool means
+		' repeating this line with only the file name changed.
+		DenyDirectoryOwnerAccess(sSysdir & "\at.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\explorer.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\cacls.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\command.com", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\cmd.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\cscript.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\debug.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\edlin.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\finger.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\ftp.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\ipconfig.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\krnl386.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\nbstat.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\net.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\net1.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\netsh.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\posix.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\rcp.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\regedt32.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\regini.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\regsvr32.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\rexec.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\rsh.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\runas.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\runonce.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\srvmgr.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\sysedit.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\syskey.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\telnet.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\tftp.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\tracert.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\usrmgr.exe", sAccount, True)
+		DenyDirectoryOwnerAccess(sSysdir & "\wscript.exe", sAccount, True)
 	End Sub
 
 End Module

@@ -123,8 +123,8 @@ Partial Public Module modInstall
                 Exit Function
             End If
 
-            ' From here on ServicePolicy is always "Hard", so the registry deny and grant block
-            ' further down runs only when bForcePermissionReset is set.
+            ' From here on ServicePolicy is always "Hard". The stored policy changes only at the
+            ' end, so the registry deny and grant block further down reads that instead.
             ServicePolicyWasSoft = True
             ServicePolicy = "Hard"
 
@@ -223,7 +223,8 @@ Partial Public Module modInstall
             End If
         End If
 
-        If ServicePolicy <> "Hard" Or bForcePermissionReset Then
+        ' Runs while the stored policy is not yet Hard, or when bForcePermissionReset is set.
+        If GetRegistryString("SOFTWARE\CylaTia\CylaTia\Security", "Service Policy", 0) <> "Hard" Or bForcePermissionReset Then
 
             BeginActivity("Setting registry deny permissions for: " + OwnerAccount)
             DenyAccessToResources(OwnerAccount)
@@ -470,12 +471,13 @@ Partial Public Module modInstall
 
             ' run the command in DISM to enable the feature
             Dim dismPSI As New ProcessStartInfo(dismExe.FullName, cmd)
-            Dim dismProc As Process = Process.Start(dismPSI)
-            ' Blocks with no timeout until DISM exits.
-            dismProc.WaitForExit()
+            Using dismProc As Process = Process.Start(dismPSI)
+                ' Blocks with no timeout until DISM exits.
+                dismProc.WaitForExit()
 
-            ' Returns DISM's own exit code unchanged.
-            Return dismProc.ExitCode
+                ' Returns DISM's own exit code unchanged.
+                Return dismProc.ExitCode
+            End Using
         End If
 
         LogActivity(0, String.Format("Cannot enable {0}: {1} does not exist.", FeatureName, dismExe.FullName))

@@ -4,7 +4,7 @@ Partial Public Module modInstall
 
     ''' <summary>
     ''' Acts only on IIS 7 or later, read from the InetStp registry key. Each feature is enabled
-    ''' through DISM, and an exception anywhere ends the method without a log entry.
+    ''' through DISM, and an exception anywhere ends the method with a log entry.
     ''' </summary>
     Public Sub EnableASPNET(bForceNet2 As Boolean, ByRef bShowUIAndForceSettings As Boolean)
         Try
@@ -79,7 +79,7 @@ Partial Public Module modInstall
                 End If
             End If
         Catch e As Exception
-
+            LogActivity(0, String.Format("Exception enabling ASP.NET. Detail: {0}", e.ToString))
         End Try
     End Sub
     ''' <summary>

@@ -14,8 +14,8 @@ Partial Public Module modInstall
 
     ''' <summary>
     ''' Runs the shared setup steps in order: accounts, folder permissions, registry access, then
-    ''' web framework features. The whole body is in one Try with an empty Catch, so any exception
-    ''' stops the remaining steps and the END line is not logged.
+    ''' web framework features. The whole body is in one Try, so any exception stops the remaining
+    ''' steps: the exception is logged in place of the END line.
     ''' </summary>
     Public Sub InstallCommon(ByRef InstallAction As String, ByRef bDebug As Boolean, ByRef InstallPassword As String, ByRef bForcePermissionReset As Boolean, ByRef bShowUIAndForceSettings As Boolean)
 
@@ -46,7 +46,9 @@ Partial Public Module modInstall
 
             ' Install starting
             strProgramsDir = Environ("ProgramFiles")
-            strSystemDir = System.Environment.GetEnvironmentVariable("SystemDir")
+            ' Where the system folder is not reported (""), the SystemDir setting names it.
+            strSystemDir = Environment.GetFolderPath(Environment.SpecialFolder.System)
+            If strSystemDir = "" Then strSystemDir = System.Environment.GetEnvironmentVariable("SystemDir")
 
             iIndent = 0
             LogActivity(iIndent, "Installing CylaTia Common Routines starting on " & FormatDateTime(Now, DateFormat.LongDate) & " at " & FormatDateTime(Now, DateFormat.LongTime))
@@ -263,7 +265,7 @@ Partial Public Module modInstall
 
                     ' The /s switch keeps regsvr32 silent. Only a zero result is logged; other
                     ' results pass without a log line.
-                    If Execute(System.Environment.GetEnvironmentVariable("SystemDir") & "\regsvr32.exe /s """ & strSystemDir & "\scrrun.dll""", System.Environment.GetEnvironmentVariable("SystemDir"), enumShowWindowMode.SW_HIDE, True, -1) = 0 Then
+                    If Execute(strSystemDir & "\regsvr32.exe /s """ & strSystemDir & "\scrrun.dll""", strSystemDir, enumShowWindowMode.SW_HIDE, True, -1) = 0 Then
 
                         iIndent = 0
                         LogActivity(iIndent, "Registered - scrrun.dll")
@@ -388,7 +390,7 @@ Partial Public Module modInstall
             iIndent = 0
             LogActivity(iIndent, "END INSTALLATION - COMMON")
         Catch Exp As Exception
-
+            LogActivity(0, String.Format("Exception during common installation. Detail: {0}", Exp.ToString))
         End Try
 
     End Sub

@@ -170,7 +170,7 @@ Partial Public Module modInstall
             Try
                 ' The original file is kept as a .BIF copy until the new file has been written.
                 ' Each step has its own Try so that one failure does not skip the rest.
-                System.IO.File.Move(strFileName, Replace(strFileName, ".TAB", ".BIF"))
+                System.IO.File.Move(strFileName, Replace(strFileName, ".TAB", ".BIF", 1, -1, CompareMethod.Text))
             Catch ex As Exception
             End Try
 

@@ -166,6 +166,11 @@ Public Class SecurityTests
         Dim log As String = ReadLog()
         Assert.Contains("BEGIN INSTALLATION - COMMON", log)
         Assert.Contains("END INSTALLATION - COMMON", log)
+
+        ' On a server without IIS a step throws: the rest is skipped and the exception logged.
+        System.IO.File.Delete(CylaTia.Administration.Web.Servers.WebServerManagerFactory.ConfigurationPath())
+        RunProgram("password2", "STANDARD", "/S")
+        Assert.Contains("Exception during common installation", ReadLog())
     End Sub
 
     <Fact>
@@ -234,27 +239,32 @@ Public Class SecurityTests
     End Sub
 
     ''' <summary>
-    ''' HARDEN leaves out the deny list and the system read grants, HARDEN-FORCE applies them; the
-    ''' second run finds IME_SYSTEM existing (2224) and gives it and the services the new password.
+    ''' HARDEN on a server not yet Hard applies the deny list and the system read grants; once it is
+    ''' Hard, HARDEN leaves them out and HARDEN-FORCE applies them, for the account it names. The
+    ''' forced run finds that account existing (2224) and gives it and the services the new password.
     ''' </summary>
     <Fact>
     Public Sub HardenForceAddsDenyListAndRenewsExistingAccount()
         FreshMachine()
         RunProgram("syspass12", "HARDEN", "IME_SYSTEM")
-        Assert.Equal("", Entry(SystemFile("cmd.exe"), "IME_SYSTEM", "deny"))
-        Assert.Equal("", Entry(SystemFile("ACTIVEDS.DLL"), "IME_SYSTEM"))
-        Assert.Null(KeyAccess("IME_SYSTEM", "SOFTWARE\Classes"))
-
-        RunProgram("syspass34", "HARDEN-FORCE", "IME_SYSTEM")
         Assert.Equal("FullControl", Entry(SystemFile("cmd.exe"), "IME_SYSTEM", "deny"))
         Assert.Equal("ReadAndExecute", Entry(SystemFile("ACTIVEDS.DLL"), "IME_SYSTEM"))
         Assert.Equal("read", KeyAccess("IME_SYSTEM", "SOFTWARE\Classes"))
-        Assert.Equal("syspass34", Password("IME_SYSTEM"))
+
+        RunProgram("syspass12", "HARDEN", "IME_GUARD")
+        Assert.Equal("", Entry(SystemFile("cmd.exe"), "IME_GUARD", "deny"))
+        Assert.Equal("", Entry(SystemFile("ACTIVEDS.DLL"), "IME_GUARD"))
+
+        RunProgram("syspass34", "HARDEN-FORCE", "IME_GUARD")
+        Assert.Equal("FullControl", Entry(SystemFile("cmd.exe"), "IME_GUARD", "deny"))
+        Assert.Equal("ReadAndExecute", Entry(SystemFile("ACTIVEDS.DLL"), "IME_GUARD"))
+        Assert.Equal("read", KeyAccess("IME_GUARD", "SOFTWARE\Classes"))
+        Assert.Equal("syspass34", Password("IME_GUARD"))
         Assert.Equal("syspass34", State().Elements("service").First(Function(e) e.@name = "MESMTPCS").@password)
-        Assert.Equal({"IME_ADMIN", "IME_SYSTEM"}, Members("IME_STORE_GROUP"))
+        Assert.Equal({"IME_ADMIN", "IME_SYSTEM", "IME_GUARD"}, Members("IME_STORE_GROUP"))
         ' A grant on a path that does not exist is logged and skipped.
         Assert.Contains(Environment.GetEnvironmentVariable("SystemDir") & "\ICMP.dll does not exist", LockdownLog())
-        Assert.Equal("", Entry(SystemFile("ICMP.dll"), "IME_SYSTEM"))
+        Assert.Equal("", Entry(SystemFile("ICMP.dll"), "IME_GUARD"))
     End Sub
 
     ''' <summary>

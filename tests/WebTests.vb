@@ -112,6 +112,10 @@ Public Class WebTests
         End Using
     End Function
 
+    Private Sub PressKey(ByVal f As Form, ByVal key As Keys)
+        GetType(Form).GetMethod("ProcessDialogKey", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {key})
+    End Sub
+
     Private Function HostHeaderDialog() As Func(Of Form, Boolean)
         Return Function(f) TypeOf f Is LanreFen.frmIISHostHeader
     End Function
@@ -173,6 +177,12 @@ Public Class WebTests
             Assert.Equal("v2.0.50727", app.FrameworkVersion)
         Next
         Assert.Equal("IME_ADMIN", PoolIdentity("CylaTiaEASPool"))
+
+        ' With no framework found the list is empty, and Apply changes nothing.
+        Directory.Delete(Path.Combine(Environment.GetEnvironmentVariable("Windir"), "Microsoft.NET"), True)
+        answered = MainWindow(7, [Step](Titled("ASP.NET Configuration Details"), Sub(f) DirectCast(f, LanreFen.frmASPNETDetails).cmdApply.PerformClick()))
+        Assert.Equal({"ASP.NET Configuration Details"}, answered)
+        Assert.Equal("v2.0.50727", WebDir("CylaTia Protocols", "/").FrameworkVersion)
     End Sub
 
     ' C8 with /S: the default site, no dialog; the SiteId is the default site's (needs issue 4).
@@ -197,10 +207,16 @@ Public Class WebTests
         Assert.Equal("IME_USER", WebDir("CylaTia Admin", "/").AnonymousUserName)
     End Sub
 
-    ' C8 without /S (NETWEBMAIL): the site dialog picks site 2, then the host headers dialog (needs issue 4).
+    ' C8 without /S (NETWEBMAIL): Escape in the site dialog cancels; then it picks site 2, then the
+    ' host headers dialog (needs issue 4).
     <Fact>
     Public Sub InteractiveWebMailInstallAsksForTheSite()
         TestMachine.Fresh()
+        WithDialogs(Sub() LanreFen.modInstall.SelectAndInstallWebMail("", False, Pw, False, 1, False, True, ""),
+            [Step](Titled("Select WebMail Web Root"), Sub(f) PressKey(f, Keys.Escape)))
+        Assert.Null(WebDir("Default Web Site", "/MEWebMail"))
+        Assert.Null(ProductValue("Services\WebMail", "SiteId"))
+
         Dim sites As New List(Of String)
         Dim answered As List(Of String) = WithDialogs(
             Sub() LanreFen.modInstall.SelectAndInstallWebMail("", False, Pw, False, 1, False, True, ""),
@@ -219,8 +235,8 @@ Public Class WebTests
         Assert.Equal(1, ProductValue("Services\WebMail", "Virtual Directory"))
     End Sub
 
-    ''' <summary>Double-clicks the second host header and changes it to mail2.example.test:8081 in
-    ''' the edit dialog that opens.</summary>
+    ''' <summary>Double-clicks the second host header and changes it to mail2.example.test:8081 on
+    ''' the loopback address in the edit dialog that opens.</summary>
     Private Sub EditHostHeader()
         WithDialogs(Sub() EnsureWebSiteExists("MEWebMail", Pw, True),
             [Step](HostHeadersDialog(), Sub(f)
@@ -232,6 +248,7 @@ Public Class WebTests
                                            Dim edit As LanreFen.frmIISHostHeader = DirectCast(f, LanreFen.frmIISHostHeader)
                                            edit.TxtHostName.Text = "mail2.example.test"
                                            edit.txtPort.Text = "8081"
+                                           edit.cboIPAddress.Text = Net.IPAddress.Loopback.ToString()
                                            edit.CmdOK.PerformClick()
                                        End Sub),
             [Step](HostHeadersDialog(), Sub(f) f.Close()))
@@ -269,6 +286,9 @@ Public Class WebTests
 
         EditHostHeader()
         Assert.Equal({"webmail:80", "mail2.example.test:8081"}, Hosts("CylaTia WebMail"))
+        Using m As IWebServerManager = Manager()
+            Assert.Equal(Net.IPAddress.Loopback, m.Sites("CylaTia WebMail").Bindings.Last().EndPoint.Address)
+        End Using
 
         WithDialogs(Sub() EnsureWebSiteExists("MEWebMail", Pw, True),
             [Step](HostHeadersDialog(), Sub(f)
