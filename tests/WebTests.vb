@@ -254,13 +254,18 @@ Public Class WebTests
             [Step](HostHeadersDialog(), Sub(f) f.Close()))
     End Sub
 
-    ' The host headers dialogs: add (a port that is not a number is refused), edit, remove.
+    ' The host headers dialogs: add (Escape cancels, a port that is not a number is refused), edit, remove.
     <Fact>
     Public Sub HostHeadersAreAddedEditedAndRemoved()
         TestMachine.Fresh()
         Dim listed As New List(Of String)
         Dim answered As List(Of String) = WithDialogs(
             Sub() EnsureWebSiteExists("MEWebMail", Pw, True),
+            [Step](HostHeadersDialog(), Sub(f) DirectCast(f, LanreFen.frmIISHostHeaders).CmdAdd.PerformClick()),
+            [Step](HostHeaderDialog(), Sub(f)
+                                           DirectCast(f, LanreFen.frmIISHostHeader).TxtHostName.Text = "escaped.example.test"
+                                           PressKey(f, Keys.Escape)
+                                       End Sub),
             [Step](HostHeadersDialog(), Sub(f) DirectCast(f, LanreFen.frmIISHostHeaders).CmdAdd.PerformClick()),
             [Step](HostHeaderDialog(), Sub(f)
                                            Dim dialog As LanreFen.frmIISHostHeader = DirectCast(f, LanreFen.frmIISHostHeader)
@@ -280,7 +285,7 @@ Public Class WebTests
                                             Next
                                             f.Close()
                                         End Sub))
-        Assert.Equal({"WebMail-IIS Host Headers", "IIS Host Header", "Error", "IIS Host Header", "WebMail-IIS Host Headers"}, answered)
+        Assert.Equal({"WebMail-IIS Host Headers", "IIS Host Header", "WebMail-IIS Host Headers", "IIS Host Header", "Error", "IIS Host Header", "WebMail-IIS Host Headers"}, answered)
         Assert.Equal({"(All Unassigned)", "webmail|(All Unassigned)|80", "mail.example.test|(All Unassigned)|8080"}, listed)
         Assert.Equal({"webmail:80", "mail.example.test:8080"}, Hosts("CylaTia WebMail"))
 
