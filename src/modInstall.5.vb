@@ -18,10 +18,8 @@ Partial Public Module modInstall
 		' Grants read access one library at a time, then widens to the Registration and config
 		' folders. Every path hangs off the two folder values read next.
 		Dim sSysdir As String
-		' The system folder is found as in DenyAccessToResources: where it is not reported (""),
-		' the SystemDir setting names it.
-		sSysdir = Environment.GetFolderPath(Environment.SpecialFolder.System)
-		If sSysdir = "" Then sSysdir = System.Environment.GetEnvironmentVariable("SystemDir")
+		' The same system folder as in DenyAccessToResources.
+		sSysdir = GetSystemDirectory()
 		sWindowsDIR = System.Environment.GetEnvironmentVariable("Windir")
 		' The progress message goes up before the long run of ACL calls, so the setup window shows
 		' activity while they run.
@@ -90,10 +88,8 @@ Partial Public Module modInstall
 		' GrantSystemReadAccess, an exception from any call ends the run and leaves the tools
 		' after it untouched.
 		Dim sWindowsDIR As String
-		' The system folder is found as in GrantSystemReadAccess, so both subs always resolve the
-		' same folder. If the way that folder is found changes, change both places together.
-		sSysdir = Environment.GetFolderPath(Environment.SpecialFolder.System)
-		If sSysdir = "" Then sSysdir = System.Environment.GetEnvironmentVariable("SystemDir")
+		' The same system folder as in GrantSystemReadAccess.
+		sSysdir = GetSystemDirectory()
 		sWindowsDIR = System.Environment.GetEnvironmentVariable("Windir")
 		ShowActivity("CylaTia setup is now explicitly denying access to system management resources.", "Please Wait ...")
 		' Every deny passes the named account and the same True flag. Adding a tool means

@@ -431,12 +431,15 @@ Partial Public Module modInstall
     End Sub
 
 
-    Public Function GetNativeSystemDirectory() As String
+    ''' <summary>The system folder; where it is not reported (""), the SystemDir setting names it.</summary>
+    Public Function GetSystemDirectory() As String
         Dim strSystem As String = Environment.GetFolderPath(Environment.SpecialFolder.System)
-        ' Where the system folder is not reported (""), the SystemDir setting names it, as in
-        ' GrantSystemReadAccess.
         If strSystem = "" Then strSystem = System.Environment.GetEnvironmentVariable("SystemDir")
-        Dim installDirectory As New DirectoryInfo(strSystem)
+        Return strSystem
+    End Function
+
+    Public Function GetNativeSystemDirectory() As String
+        Dim installDirectory As New DirectoryInfo(GetSystemDirectory())
 
         ' A 4-byte IntPtr means a 32-bit process. On 32-bit Windows no Sysnative folder exists, so
         ' System32 is kept.

@@ -46,9 +46,7 @@ Partial Public Module modInstall
 
             ' Install starting
             strProgramsDir = Environ("ProgramFiles")
-            ' Where the system folder is not reported (""), the SystemDir setting names it.
-            strSystemDir = Environment.GetFolderPath(Environment.SpecialFolder.System)
-            If strSystemDir = "" Then strSystemDir = System.Environment.GetEnvironmentVariable("SystemDir")
+            strSystemDir = GetSystemDirectory()
 
             iIndent = 0
             LogActivity(iIndent, "Installing CylaTia Common Routines starting on " & FormatDateTime(Now, DateFormat.LongDate) & " at " & FormatDateTime(Now, DateFormat.LongTime))

@@ -170,7 +170,7 @@ Public Class MaintenanceTests
             RunProgram("secret123", app, "/S")
         Next
         RunProgram("secret123", "REMOVE")
-        Dim configPath As String = Path.Combine(Environment.GetEnvironmentVariable("Windir"), "System32", "inetsrv", "config", "applicationHost.config")
+        Dim configPath As String = CylaTia.Administration.Web.Servers.WebServerManagerFactory.ConfigurationPath()
         Dim config As String = File.ReadAllText(configPath)
         For Each name As String In {"/MEWebMail""", "/MEAdmin""", "/MEStats""", "CylaTia WebMail", "CylaTia Admin"}
             Assert.DoesNotContain(name, config)
