@@ -24,14 +24,14 @@ Partial Friend Class frmIISHostHeader
 	
 
 	Private Sub cmdCancel_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdCancel.Click
-		Result = 0
+		Result = MEresult.Failure
 		Me.Close()
 	End Sub
 
     Private Sub CmdOK_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles CmdOK.Click
 
         ' Result is 0 again when port validation exits early; the form then stays open.
-        Result = 1
+        Result = MEresult.Success
 
         ' IPAddress is replaced from the combo, so Edit and Delete find the binding by the address
         ' it had when the form opened, and Edit gives it the address now shown.
@@ -43,7 +43,7 @@ Partial Friend Class frmIISHostHeader
         If (FormMode = fmMode_Add Or FormMode = fmMode_Edit) Then
             If Not Integer.TryParse(txtPort.Text, iNewPort) Then
                 MsgBox("The port number must be an integer number", MsgBoxStyle.Exclamation, "Error")
-                Result = 0
+                Result = MEresult.Failure
                 Exit Sub
             End If
         End If
@@ -90,7 +90,7 @@ Partial Friend Class frmIISHostHeader
                 ' error is rethrown.
                 If ex.Message.Contains("The service has not been started.") Then
                     LogActivity(0, String.Format("IIS is not running; it cannot be configured. Detail: {0}", ex.ToString()))
-                    Result = 0
+                    Result = MEresult.Failure
                 Else
                     Throw
                 End If

@@ -76,7 +76,7 @@ Friend Class frmIISHostHeaders
                 ' Matches the English message text; any other COM error is rethrown to the caller.
                 If comEx.Message.Contains("The service has not been started.") Then
                     ' we cannot configure IIS, it is not running
-                    LogActivity(MEResult.Failure, String.Format("IIS is not running; it cannot be configured. Detail: {0}", comEx.ToString))
+                    LogActivity(0, String.Format("IIS is not running; it cannot be configured. Detail: {0}", comEx.ToString))
                 Else
                     Throw
                 End If

@@ -86,9 +86,9 @@ Partial Public Module modInstall
 
             nReturn = AddUserAccount(System.Environment.MachineName, "IME_USER", strPassword, "CylaTia Internet User", "CylaTia IIS Service Account")
 
-            ' A return of 0 or 2224 adds the account to Users. Any other code skips the group, but
-            ' privileges are still set below.
-            If nReturn = 0 Or nReturn = 2224 Then
+            ' A return of 0 or NERR_UserExists adds the account to Users. Any other code skips the
+            ' group, but privileges are still set below.
+            If nReturn = 0 Or nReturn = NetUserError.NERR_UserExists Then
                 AddLogonToGroup("IME_USER", "Users")
             End If
 
@@ -104,7 +104,7 @@ Partial Public Module modInstall
 
             nReturnT = AddUserAccount(System.Environment.MachineName, gcs_NETServiceAccount, strPassword, "CylaTia Internet User", "CylaTia Component Services Account")
 
-            If nReturnT = 0 Or nReturnT = 2224 Then
+            If nReturnT = 0 Or nReturnT = NetUserError.NERR_UserExists Then
 
                 iIndent = 0
                 LogActivity(iIndent, "Adding to Users Group: " & gcs_NETServiceAccount)

@@ -86,13 +86,13 @@ Partial Public Module modInstall
 
             CreateWindowsGroup(StoreGroupName)
 
-            ' For result 2224 the existing account gets InstallPassword. Any other nonzero result
-            ' is ignored and the steps below still run.
+            ' For result NERR_UserExists the existing account gets InstallPassword. Any other
+            ' nonzero result is ignored and the steps below still run.
             Select Case AddUserAccount(System.Environment.MachineName, OwnerAccount, InstallPassword, "MailEnable Windows Service Account", "MailEnable Windows Service Account")
 
 
                 Case 0
-                Case 2224
+                Case NetUserError.NERR_UserExists
                     ChangePassword(OwnerAccount, Environment.MachineName, "", InstallPassword, False)
 
             End Select
@@ -132,7 +132,7 @@ Partial Public Module modInstall
             ' Clears the stored Service Policy and switches services to OwnerAccount with an empty
             ' password, leaving out the listed services. It then exits before any folder or
             ' registry permission change.
-            SetRegistryString("SOFTWARE\CylaTia\CylaTia\Security", "Service Policy", "", 1)
+            SetRegistryString("SOFTWARE\CylaTia\CylaTia\Security", "Service Policy", "", REG_SZ)
             ChangeUsernameofServicesWithExclusion(OwnerAccount, "", "MEMTAS,MELCS,MEPOPCS,MEPTRCS,MEPOCS,MESMSCS,MERADMS")
             LogActivity(0, "END INSTALLATION - LOCKDOWN")
             SetLogFileName("")
@@ -290,7 +290,7 @@ Partial Public Module modInstall
         ' Hard and services move to OwnerAccount only at the end, after its registry and folder
         ' rights have been applied.
         If ServicePolicyWasSoft Then
-            SetRegistryString("SOFTWARE\CylaTia\CylaTia\Security", "Service Policy", "Hard", 1)
+            SetRegistryString("SOFTWARE\CylaTia\CylaTia\Security", "Service Policy", "Hard", REG_SZ)
             ChangeUsernameofServicesWithExclusion(OwnerAccount, InstallPassword, "MEMTAS,MELCS,MEPOPCS,MEPTRCS,MEPOCS,MESMSCS,MERADMS")
         End If
 
@@ -371,10 +371,10 @@ Partial Public Module modInstall
 
                     webUserError = AddUserAccount(System.Environment.MachineName, "IME_USER", webPassword, "MailEnable Internet User", "MailEnable IIS Service Account")
 
-                    ' Group membership is added only for a new account or result 2224. Privileges
-                    ' are set whatever the result.
+                    ' Group membership is added only for a new account or result NERR_UserExists.
+                    ' Privileges are set whatever the result.
                     Select Case webUserError
-                        Case 0, 2224
+                        Case 0, NetUserError.NERR_UserExists
                             AddLogonToGroup("IME_USER", "Users")
                     End Select
                     SetUserPrivileges("IME_USER")
@@ -382,7 +382,7 @@ Partial Public Module modInstall
 
                     statsError = AddUserAccount(System.Environment.MachineName, "IME_STATS", webPassword, "MailEnable Statistics Account", "MailEnable Component Services Account")
                     Select Case statsError
-                        Case 0, 2224
+                        Case 0, NetUserError.NERR_UserExists
                             AddLogonToGroup("IME_STATS", "Users")
                     End Select
                     SetAdminPrivileges("IME_STATS")
@@ -411,7 +411,7 @@ Partial Public Module modInstall
                     LogActivity(0, "Updating registry")
                     ' SiteId is written last, so a later interactive run skips the picker only
                     ' after the site was fully configured.
-                    UpdateKey(HKEY_LOCAL_MACHINE, "SOFTWARE\CylaTia\Stats Enable\Services\WebStats", "SiteId", gCurrentWebSiteIdentifier, 1, 0)
+                    UpdateKey(HKEY_LOCAL_MACHINE, "SOFTWARE\CylaTia\Stats Enable\Services\WebStats", "SiteId", gCurrentWebSiteIdentifier, REG_SZ, 0)
 
                 End If
 

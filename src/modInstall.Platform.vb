@@ -108,7 +108,7 @@ Partial Public Module modInstall
                     ' A default certificate that is already configured is kept. The machine name
                     ' is stored only when none is set.
                     If String.IsNullOrEmpty(strDefaultCert) Then
-                        SetRegistryString("SOFTWARE\CylaTia\CylaTia\Security", "Default SSL Certificate", strComputerName, 1)
+                        SetRegistryString("SOFTWARE\CylaTia\CylaTia\Security", "Default SSL Certificate", strComputerName, REG_SZ)
                     End If
 
                     Dim w3sFactory As CylaTia.Administration.Web.Servers.IWebServerManagerFactory
@@ -171,9 +171,8 @@ Partial Public Module modInstall
                                     ' chosen is kept. For domain example.com the stored value
                                     ' becomes activesync.example.com.
                                     If GetRegistryLong("SOFTWARE\CylaTia\CylaTia", "AutoDiscover Domain Reporting Mode", 0) = 0 Then
-                                        SetRegistryString("SOFTWARE\CylaTia\CylaTia", "AutoDiscover Domain Value", "activesync." & strPrimaryDomain, 1)
-                                        ' &H80000000 Or 2 is the HKEY_LOCAL_MACHINE handle value.
-                                        UpdateKey(&H80000000 Or 2, "SOFTWARE\CylaTia\CylaTia", "AutoDiscover Domain Reporting Mode", 2, 1, 0)
+                                        SetRegistryString("SOFTWARE\CylaTia\CylaTia", "AutoDiscover Domain Value", "activesync." & strPrimaryDomain, REG_SZ)
+                                        UpdateKey(HKEY_LOCAL_MACHINE, "SOFTWARE\CylaTia\CylaTia", "AutoDiscover Domain Reporting Mode", 2, REG_SZ, 0)
                                     End If
                                 Else
                                     LogActivity(0, "Unable to configure autodiscovery for domain " & strComputerName)

@@ -185,9 +185,9 @@ Partial Public Module modInstall
         ret_AddUser = AddUserAccount(Environment.MachineName, "IME_USER", proxyPassword, "CylaTia Internet User", "CylaTia IIS Service Account")
 
         Select Case ret_AddUser
-          ' Only results 0 and 2224 add the account to Users. With any other result the group step
-          ' is skipped, but privileges and the password are still applied below.
-          Case 0, 2224
+          ' Only results 0 and NERR_UserExists add the account to Users. With any other
+          ' result the group step is skipped, but privileges and the password are still applied below.
+          Case 0, NetUserError.NERR_UserExists
             'Add to the users group.
             AddLogonToGroup("IME_USER", "Users")
         End Select
@@ -201,7 +201,7 @@ Partial Public Module modInstall
         ret_AddUserAdmin = AddUserAccount(Environment.MachineName, gcs_NETServiceAccount, proxyPassword, "CylaTia Internet User", "CylaTia Component Services Account")
 
         Select Case ret_AddUserAdmin
-          Case 0, 2224
+          Case 0, NetUserError.NERR_UserExists
             'Add to the users group.
             AddLogonToGroup(gcs_NETServiceAccount, "Users")
         End Select
@@ -319,10 +319,9 @@ Partial Public Module modInstall
 
         LogActivity(0, "Updating registry")
 
-        ' &H80000002 is the Win32 HKEY_LOCAL_MACHINE handle. Saving SiteId lets the next
-        ' non-silent run read it back and skip the site selection dialog when the site still
-        ' exists.
-        UpdateKey(&H80000002, "SOFTWARE\CylaTia\CylaTia\Services\WebAdmin", "SiteId", gCurrentWebSiteIdentifier, REG_SZ, 0)
+        ' Saving SiteId lets the next non-silent run read it back and skip the site selection
+        ' dialog when the site still exists.
+        UpdateKey(HKEY_LOCAL_MACHINE, "SOFTWARE\CylaTia\CylaTia\Services\WebAdmin", "SiteId", gCurrentWebSiteIdentifier, REG_SZ, 0)
 
       End If
 

@@ -248,7 +248,7 @@ Partial Public Module modInstall
          If bAllowVirtualDirectoryOption = True Then
 
             ' \ Virtual Directory
-            If RegistryKeyValueExists("SOFTWARE\CylaTia\CylaTia\Services\" & appData.Name, "Virtual Directory", 4, 0) = False Then
+            If RegistryKeyValueExists("SOFTWARE\CylaTia\CylaTia\Services\" & appData.Name, "Virtual Directory", REG_DWORD, 0) = False Then
                ' \ Default - VD on for server
                glngVDConfig = 1
             Else
@@ -276,13 +276,13 @@ Partial Public Module modInstall
                   ' site no longer exists, or the Virtual Directory choice was never recorded.
                   If WebSiteIdentifierIsSet(gCurrentWebSiteIdentifier) = False _
                        Or WebSiteExists(gCurrentWebSiteIdentifier) = False _
-                       Or RegistryKeyValueExists("SOFTWARE\CylaTia\CylaTia\Services\" & appData.Name, "Virtual Directory", 4, 0) = False Then
+                       Or RegistryKeyValueExists("SOFTWARE\CylaTia\CylaTia\Services\" & appData.Name, "Virtual Directory", REG_DWORD, 0) = False Then
 
                      frmSelectWeb.Text = "Select " & appData.Name & " Web Root"
                      frmSelectWeb.chkConfigureVD.Text = "Configure " & appData.Name & " as an IIS Virtual Directory"
                      frmSelectWeb.lblWebApplication.Text = appData.Name
                      frmSelectWeb.ShowDialog()
-                     modRegistry.SetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\" & appData.Name, "Virtual Directory", CStr(glngVDConfig), 4)
+                     modRegistry.SetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\" & appData.Name, "Virtual Directory", CStr(glngVDConfig), REG_DWORD)
                   End If
 
                Catch ex As Exception
@@ -497,7 +497,7 @@ Partial Public Module modInstall
          LogActivity(0, "Updating registry")
          ' SiteId is saved last, so a run that fails earlier keeps the previous value. The next
          ' interactive run then prompts again if that value is missing.
-         rValue = UpdateKey(HKEY_LOCAL_MACHINE, "SOFTWARE\CylaTia\CylaTia\Services\" & appData.Name, "SiteId", gCurrentWebSiteIdentifier, 1, 0)
+         rValue = UpdateKey(HKEY_LOCAL_MACHINE, "SOFTWARE\CylaTia\CylaTia\Services\" & appData.Name, "SiteId", gCurrentWebSiteIdentifier, REG_SZ, 0)
 
          LogActivity(0, "END INSTALLATION - " & UCase(appData.Name))
          If bSilentInstall = False Then

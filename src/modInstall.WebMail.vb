@@ -123,7 +123,7 @@ Partial Module modInstall
 
                     ' A missing "Virtual Directory" value defaults to 1, meaning configure as a
                     ' virtual directory.
-                    If Not RegistryKeyValueExists("SOFTWARE\CylaTia\CylaTia\Services\WebMail", "Virtual Directory", 4, 0) Then
+                    If Not RegistryKeyValueExists("SOFTWARE\CylaTia\CylaTia\Services\WebMail", "Virtual Directory", REG_DWORD, 0) Then
                         glngVDConfig = 1
                     Else
                         glngVDConfig = GetRegistryLong("SOFTWARE\CylaTia\CylaTia\Services\WebMail", "Virtual Directory", 0)
@@ -150,13 +150,13 @@ Partial Module modInstall
                             ' site id is unset, the site is gone, or the "Virtual Directory" value
                             ' is missing. The value is then written back from whatever
                             ' glngVDConfig holds once the dialog closes.
-                            If ((Not WebSiteIdentifierIsSet(gCurrentWebSiteIdentifier)) Or Not WebSiteExists(gCurrentWebSiteIdentifier) Or Not RegistryKeyValueExists("SOFTWARE\CylaTia\CylaTia\Services\WebMail", "Virtual Directory", 4, 0)) AndAlso Err.Number = 0 Then
+                            If ((Not WebSiteIdentifierIsSet(gCurrentWebSiteIdentifier)) Or Not WebSiteExists(gCurrentWebSiteIdentifier) Or Not RegistryKeyValueExists("SOFTWARE\CylaTia\CylaTia\Services\WebMail", "Virtual Directory", REG_DWORD, 0)) AndAlso Err.Number = 0 Then
                                 frmSelectWeb.Text = "Select WebMail Web Root"
                                 frmSelectWeb.chkConfigureVD.Text = "Configure web mail as an IIS Virtual Directory"
                                 frmSelectWeb.lblWebApplication.Text = gCurrentWebSiteIdentifier
                                 frmSelectWeb.ShowDialog()
                                 ' Only set the registry if we attempted to change it (ie selected something)
-                                SetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\WebMail", "Virtual Directory", CStr(glngVDConfig), 4)
+                                SetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\WebMail", "Virtual Directory", CStr(glngVDConfig), REG_DWORD)
                             End If
                         Catch ex As Exception
                             ' Normal results if key doesn't exist
@@ -183,9 +183,9 @@ Partial Module modInstall
 
                         lngRetVal = AddUserAccount(Environment.MachineName, "IME_USER", mailUserPassword, "CylaTia Internet User", "CylaTia IIS Service Account")
 
-                        ' 2224 is accepted as well as 0, so the log and group membership also
+                        ' NERR_UserExists is accepted as well as 0, so the log and group membership also
                         ' follow that result.
-                        If lngRetVal = 0 Or lngRetVal = 2224 Then
+                        If lngRetVal = 0 Or lngRetVal = NetUserError.NERR_UserExists Then
                             LogActivity(0, "Successfully added user IME_USER")
                             AddLogonToGroup("IME_USER", "Users")
                         End If
@@ -198,7 +198,7 @@ Partial Module modInstall
 
                         lngRetVal = AddUserAccount(Environment.MachineName, gcs_NETServiceAccount, mailUserPassword, "CylaTia Internet User", "CylaTia Component Services Account")
 
-                        If lngRetVal = 0 Or lngRetVal = 2224 Then
+                        If lngRetVal = 0 Or lngRetVal = NetUserError.NERR_UserExists Then
                             LogActivity(0, "Successfully added user " & gcs_NETServiceAccount)
                             SetAdminPrivileges(gcs_NETServiceAccount)
                             AddLogonToGroup(gcs_NETServiceAccount, "Users")
@@ -337,9 +337,8 @@ Partial Module modInstall
                         lngRetVal = 0
                         LogActivity(lngRetVal, "Updating registry")
 
-                        ' &H80000002 is the HKEY_LOCAL_MACHINE root handle. The chosen site is
-                        ' saved so a later non-silent run can reuse it.
-                        UpdateKey(&H80000002, "SOFTWARE\CylaTia\CylaTia\Services\WebMail", "SiteId", gCurrentWebSiteIdentifier, 1, 0)
+                        ' The chosen site is saved so a later non-silent run can reuse it.
+                        UpdateKey(HKEY_LOCAL_MACHINE, "SOFTWARE\CylaTia\CylaTia\Services\WebMail", "SiteId", gCurrentWebSiteIdentifier, REG_SZ, 0)
 
                     End If
 

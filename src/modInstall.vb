@@ -68,7 +68,7 @@ Partial Public Module modInstall
                     ' Only fills an empty default, so a default certificate already chosen is
                     ' kept.
                     If String.IsNullOrEmpty(defaultCert) Then
-                        modRegistry.SetRegistryString("SOFTWARE\CylaTia\CylaTia\Security", "Default SSL Certificate", strCommonName, 1)
+                        modRegistry.SetRegistryString("SOFTWARE\CylaTia\CylaTia\Security", "Default SSL Certificate", strCommonName, REG_SZ)
                     End If
                 Catch ex As Exception
                     lngLogType = 0
