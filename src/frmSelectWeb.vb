@@ -117,7 +117,6 @@ Friend Class frmSelectWeb
 
     Private Sub frmSelectWeb_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
         Dim lngWebSvr As Integer
-        Dim lngRetVal As Integer
 
         lngWebSvr = ListWebServers(lstWebServers)
 
@@ -125,7 +124,7 @@ Friend Class frmSelectWeb
             Me.Close()
         ElseIf lstWebServers.Items.Count > 0 Then
             lstWebServers.SelectedIndex = 0
-            lngRetVal = SetTopMostWindow(Me.Handle.ToInt32(), True)
+            SetTopMostWindow(Me.Handle.ToInt32(), True)
         Else
             Me.Close()
         End If

@@ -20,14 +20,9 @@ Partial Public Module modInstall
     Public Sub InstallCommon(ByRef InstallAction As String, ByRef bDebug As Boolean, ByRef InstallPassword As String, ByRef bForcePermissionReset As Boolean, ByRef bShowUIAndForceSettings As Boolean)
 
         Try
-            Dim iIndent As Integer
+            LogActivity(0, "BEGIN INSTALLATION - COMMON")
 
-            iIndent = 0
-            LogActivity(iIndent, "BEGIN INSTALLATION - COMMON")
-
-
-            iIndent = 0
-            LogActivity(iIndent, "Agent: .Net Installer. InstallAction=" & InstallAction & ". ForcePermissionReset=" & bForcePermissionReset.ToString & ". ShowUIAndForceSettings=" & bShowUIAndForceSettings.ToString)
+            LogActivity(0, "Agent: .Net Installer. InstallAction=" & InstallAction & ". ForcePermissionReset=" & bForcePermissionReset.ToString & ". ShowUIAndForceSettings=" & bShowUIAndForceSettings.ToString)
 
             Dim ActivityMessage As String
             Dim strPassword As String
@@ -48,12 +43,10 @@ Partial Public Module modInstall
             strProgramsDir = Environ("ProgramFiles")
             strSystemDir = GetSystemDirectory()
 
-            iIndent = 0
-            LogActivity(iIndent, "Installing CylaTia Common Routines starting on " & FormatDateTime(Now, DateFormat.LongDate) & " at " & FormatDateTime(Now, DateFormat.LongTime))
+            LogActivity(0, "Installing CylaTia Common Routines starting on " & FormatDateTime(Now, DateFormat.LongDate) & " at " & FormatDateTime(Now, DateFormat.LongTime))
 
 
-            iIndent = 0
-            LogActivity(iIndent, "Installer Version: " & My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor)
+            LogActivity(0, "Installer Version: " & My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor)
 
             ConfigureEvaluationPeriod(False)
 
@@ -63,8 +56,7 @@ Partial Public Module modInstall
             'lets create the local user that we use to run internet service
 
             'read the current password
-            iIndent = 0
-            LogActivity(iIndent, "Loading existing proxy details")
+            LogActivity(0, "Loading existing proxy details")
 
 
             ' An existing proxy password is reused. Only when it is empty is the install password
@@ -75,8 +67,7 @@ Partial Public Module modInstall
                 strPassword = InstallPassword
             End If
 
-            iIndent = 0
-            LogActivity(iIndent, "Creating and configuring user accounts")
+            LogActivity(0, "Creating and configuring user accounts")
 
 
             ActivityMessage = "CylaTia setup is now creating and configuring user accounts."
@@ -92,13 +83,11 @@ Partial Public Module modInstall
                 AddLogonToGroup("IME_USER", "Users")
             End If
 
-            iIndent = 0
-            LogActivity(iIndent, "Setting User Privileges for: " & "IME_USER")
+            LogActivity(0, "Setting User Privileges for: " & "IME_USER")
 
             SetUserPrivileges("IME_USER")
 
-            iIndent = 0
-            LogActivity(iIndent, "Creating/Verifying account for: " & gcs_NETServiceAccount)
+            LogActivity(0, "Creating/Verifying account for: " & gcs_NETServiceAccount)
 
             Dim nReturnT As Integer
 
@@ -106,14 +95,12 @@ Partial Public Module modInstall
 
             If nReturnT = 0 Or nReturnT = NetUserError.NERR_UserExists Then
 
-                iIndent = 0
-                LogActivity(iIndent, "Adding to Users Group: " & gcs_NETServiceAccount)
+                LogActivity(0, "Adding to Users Group: " & gcs_NETServiceAccount)
 
                 AddLogonToGroup(gcs_NETServiceAccount, "Users")
             End If
 
-            iIndent = 0
-            LogActivity(iIndent, "Setting Admin Privileges for: " & gcs_NETServiceAccount)
+            LogActivity(0, "Setting Admin Privileges for: " & gcs_NETServiceAccount)
 
             ' Runs whatever AddUserAccount returned for this account.
             SetAdminPrivileges(gcs_NETServiceAccount)
@@ -265,8 +252,7 @@ Partial Public Module modInstall
                     ' results pass without a log line.
                     If Execute(strSystemDir & "\regsvr32.exe /s """ & strSystemDir & "\scrrun.dll""", strSystemDir, enumShowWindowMode.SW_HIDE, True, -1) = 0 Then
 
-                        iIndent = 0
-                        LogActivity(iIndent, "Registered - scrrun.dll")
+                        LogActivity(0, "Registered - scrrun.dll")
 
                     End If
 
@@ -353,8 +339,7 @@ Partial Public Module modInstall
                         returnCode = EnableWindowsFeature("NetFx3", dismSource)
                     End If
                 Else
-                    iIndent = 0
-                    LogActivity(iIndent, "Unable to verify or enable NetFx feature. NET Version: " & aspNetEnv.ASPNetSiteFrameworkVersion)
+                    LogActivity(0, "Unable to verify or enable NetFx feature. NET Version: " & aspNetEnv.ASPNetSiteFrameworkVersion)
                 End If
 
                 '
@@ -362,8 +347,7 @@ Partial Public Module modInstall
                 ' 1.96
                 '
                 If returnCode > 0 Then
-                    iIndent = 0
-                    LogActivity(iIndent, "DISM install failed, using aspnet_regiis")
+                    LogActivity(0, "DISM install failed, using aspnet_regiis")
                     EnableFrameworkVersionExtension(aspNetEnv.ASPNetSiteFrameworkVersion, aspNetEnv.ASPNetSiteFrameworkPlatform)
                 End If
 
@@ -373,20 +357,17 @@ Partial Public Module modInstall
                 ' exists.
                 If AppPoolExists("CylaTiaAppPool") Then
                     ' Of the appPool exists, we can assume that a working .Net Enviroment is available
-                    iIndent = 0
-                    LogActivity(iIndent, "Skipping .Net environment configuration. CylaTiaAppPool exists, so working .Net environment assumed.")
+                    LogActivity(0, "Skipping .Net environment configuration. CylaTiaAppPool exists, so working .Net environment assumed.")
                 End If
                 ' Both skip messages can be logged in the same run.
                 If Not bShowUIAndForceSettings Then
                     ' If forcing permissions (re-install etc), but not showing UI (silent installs), then skip re-enabling DOTNET feature
                     ' It takes almost a minute to check the DISM features for each frameowrk, and can reset user settings
-                    iIndent = 0
-                    LogActivity(iIndent, "Skipping .Net environment configuration. UI hidden and settings not forced.")
+                    LogActivity(0, "Skipping .Net environment configuration. UI hidden and settings not forced.")
                 End If
             End If
 
-            iIndent = 0
-            LogActivity(iIndent, "END INSTALLATION - COMMON")
+            LogActivity(0, "END INSTALLATION - COMMON")
         Catch Exp As Exception
             LogActivity(0, String.Format("Exception during common installation. Detail: {0}", Exp.ToString))
         End Try

@@ -139,12 +139,8 @@ Partial Public Module modInstall
             Exit Function
         End If
 
-        ConfigDirectory = ""
-        rootDirectory = ""
         rootDirectory = GetConnectorRootDirectory()
         ConfigDirectory = GetDataDirectory()
-        WC3LogDirectory = ""
-        WC3WebDirectory = ""
 
 
         If Len(rootDirectory) > 0 Then

@@ -195,12 +195,6 @@ Partial Public Module modInstall
             LogActivity(0, "SSL certificate (" & strComputerName & ") exists")
         End If
 
-        Try
-
-        Catch ex As Exception
-            LogActivity(0, "ConfigureProtocolPlatform raised exception: " & ex.Message)
-        End Try
-
     End Sub
 
 
@@ -213,14 +207,8 @@ Partial Public Module modInstall
         ' Service Account needs to be added to the "Performance Monitor Users" group
         ' Need to have permissions to HKLM\System\CurrentControlSet\Control\SecurePipeServers\winreg\AllowedExactPaths
 
-        Dim currentObject As String = ""
-        Dim regPath As String = "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Perflib"
-
-        modAuto.SetRegistryAccess(sAccountName, currentObject, regPath, "/read")
-        currentObject = ""
-        regPath = "SYSTEM\CurrentControlSet\Control\SecurePipeServers"
-
-        modAuto.SetRegistryAccess(sAccountName, currentObject, regPath, "/read")
+        modAuto.SetRegistryAccess(sAccountName, "", "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Perflib", "/read")
+        modAuto.SetRegistryAccess(sAccountName, "", "SYSTEM\CurrentControlSet\Control\SecurePipeServers", "/read")
 
         ' The value carries its own double quotes because the group name contains spaces.
         modLogin.AddLogonToGroup(sAccountName, """Performance Monitor Users""")

@@ -383,7 +383,6 @@ Partial Public Module modInstall
   Public Sub HardenServer(ByRef InstallAction As String, ByRef InstallPassword As String, ByRef bForcePermissionReset As Boolean)
 
     Dim account As String
-    Dim id As Integer
 
     LogActivity(0, "BEGIN INSTALLATION - HARDEN")
     LogActivity(0, "Agent: .Net Installer")
@@ -406,7 +405,7 @@ Partial Public Module modInstall
       account = "IME_SYSTEM"
     End If
 
-    id = modInstall.HardenServerObjects(account, InstallPassword, bForcePermissionReset)
+    HardenServerObjects(account, InstallPassword, bForcePermissionReset)
 
     modActivity.EndActivity()
 

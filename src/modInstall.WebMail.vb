@@ -51,10 +51,8 @@ Partial Module modInstall
         ' Prevent installation on systems without IIS
         If ConfigurableWebServerIsAvailable() Then
             Try
-                lngRetVal = 0
-                LogActivity(lngRetVal, "BEGIN INSTALLATION - WEBMAIL")
-                lngRetVal = 0
-                LogActivity(lngRetVal, "Agent: .Net Installer")
+                LogActivity(0, "BEGIN INSTALLATION - WEBMAIL")
+                LogActivity(0, "Agent: .Net Installer")
 
                 ConfigureEvaluationPeriod(False)
 
@@ -112,11 +110,9 @@ Partial Module modInstall
                         ShowActivity("CylaTia setup is now installing webmail.", "Please Wait ...")
                     End If
 
-                    lngRetVal = 0
-                    LogActivity(lngRetVal, "Installing CylaTia webmail starting on " & FormatDateTime(Now(), DateFormat.LongDate) & " at " & FormatDateTime(Now(), DateFormat.LongTime))
+                    LogActivity(0, "Installing CylaTia webmail starting on " & FormatDateTime(Now(), DateFormat.LongDate) & " at " & FormatDateTime(Now(), DateFormat.LongTime))
 
-                    lngRetVal = 0
-                    LogActivity(lngRetVal, "Setting access to existing ISAPI Filters/Extensions")
+                    LogActivity(0, "Setting access to existing ISAPI Filters/Extensions")
                     CheckISAPIAccess(True)
 
                     strAspNetIdentity = GetASPNETIdentity(ASPNET.ASPNetSiteFrameworkVersion, ASPNET.ASPNetSiteFrameworkPlatform, gcs_NETServiceAccount)
@@ -268,15 +264,13 @@ Partial Module modInstall
                         SetWebApplicationType("ASPX")
                         ' On Windows 2008 the Framework folder is not re-permissioned.
                         If Not bIsWin2K8 Then
-                            lngRetVal = 0
-                            LogActivity(lngRetVal, "Granting access to .NET Framework for " & gcs_NETServiceAccount)
+                            LogActivity(0, "Granting access to .NET Framework for " & gcs_NETServiceAccount)
                             If IsNTFS(Left(GetWindowsDir(), 1) & ":\") Then
                                 GrantOwnerAccess(System.Environment.GetEnvironmentVariable("Windir") & "\Microsoft.Net\Framework", gcs_NETServiceAccount, bForcePermissionReset, False, True, True)
                             End If
                         End If
 
-                        lngRetVal = 0
-                        LogActivity(lngRetVal, "Creating Web Directory for WebMail")
+                        LogActivity(0, "Creating Web Directory for WebMail")
 
                         If IIS_6_Installed() Then
                             AddUserToIIS_WPG(gcs_NETServiceAccount)
@@ -309,12 +303,10 @@ Partial Module modInstall
                         End If
 
 
-                        lngRetVal = 0
-                        LogActivity(lngRetVal, "Ensuring webmail site exists")
+                        LogActivity(0, "Ensuring webmail site exists")
                         EnsureWebSiteExists("MEWebMail", mailUserPassword, True)
 
-                        lngRetVal = 0
-                        LogActivity(lngRetVal, "Setting Proxy Accounts")
+                        LogActivity(0, "Setting Proxy Accounts")
 
                         SetAllWebSiteProxyAccounts("MEWebMail", mailUserPassword, True, IIS_6_Installed(), "IME_USER", mailUserPassword, True)
                         SetAllWebSiteProxyAccounts("MEAdmin", mailUserPassword, True, IIS_6_Installed(), "IME_USER", mailUserPassword, False)
@@ -329,13 +321,11 @@ Partial Module modInstall
                             UpdateAllVirtualDirectoryNetVersion("MEWebMail", ASPNET.ASPNetSiteFrameworkVersion)
                         End If
 
-                        lngRetVal = 0
-                        LogActivity(lngRetVal, "Setting default document to ASPX")
+                        LogActivity(0, "Setting default document to ASPX")
 
                         SetDefaultDocument(gCurrentWebSiteIdentifier, "MEWebMail", "default.aspx")
 
-                        lngRetVal = 0
-                        LogActivity(lngRetVal, "Updating registry")
+                        LogActivity(0, "Updating registry")
 
                         ' The chosen site is saved so a later non-silent run can reuse it.
                         UpdateKey(HKEY_LOCAL_MACHINE, "SOFTWARE\CylaTia\CylaTia\Services\WebMail", "SiteId", gCurrentWebSiteIdentifier, REG_SZ, 0)

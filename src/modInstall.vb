@@ -44,17 +44,10 @@ Partial Public Module modInstall
     Public Function CreateMESelfSignedCert() As Integer
         Dim strCommonName As String
         strCommonName = System.Environment.MachineName
-        Dim strDomainName As String
-        strDomainName = modRegistry.GetRegistryString("SOFTWARE\CylaTia\CylaTia\Connectors\SMTP", "Local Domain Name", 0)
-        Dim strLogString As String
-        Dim lngLogType As Integer = 0
-        strLogString = "Checking server for SSL certificate (" + strCommonName + ")"
-        LogActivity(lngLogType, strLogString)
+        LogActivity(0, "Checking server for SSL certificate (" + strCommonName + ")")
 
         If CertificateCreator.GetNumberOfInstalledCertificates(strCommonName) = 0 Then
-            lngLogType = 0
-            strLogString = "Creating self signed certificate for " + strCommonName
-            LogActivity(lngLogType, strLogString)
+            LogActivity(0, "Creating self signed certificate for " + strCommonName)
             Dim subjectName As System.Security.Cryptography.X509Certificates.X500DistinguishedName = New System.Security.Cryptography.X509Certificates.X500DistinguishedName("CN=" & strCommonName)
 
             If Not (subjectName Is Nothing) Then
@@ -71,19 +64,13 @@ Partial Public Module modInstall
                         modRegistry.SetRegistryString("SOFTWARE\CylaTia\CylaTia\Security", "Default SSL Certificate", strCommonName, REG_SZ)
                     End If
                 Catch ex As Exception
-                    lngLogType = 0
-                    strLogString = "General exception occurred when creating certificate for " + strCommonName
-                    LogActivity(lngLogType, strLogString)
+                    LogActivity(0, "General exception occurred when creating certificate for " + strCommonName)
                 End Try
             Else
-                lngLogType = 0
-                strLogString = "Unable to create self signed certificate. Distinguished name is blank."
-                LogActivity(lngLogType, strLogString)
+                LogActivity(0, "Unable to create self signed certificate. Distinguished name is blank.")
             End If
         Else
-            lngLogType = 0
-            strLogString = "SSL certificate (" + strCommonName + ") exists, no change made."
-            LogActivity(lngLogType, strLogString)
+            LogActivity(0, "SSL certificate (" + strCommonName + ") exists, no change made.")
             Return 1
         End If
         Return 0
@@ -112,14 +99,9 @@ Partial Public Module modInstall
         End If
 
         strArgument = commandArguments(1)
-        Dim strLogString As String
-
-        Dim logType As Integer
-        logType = 0
         ' Every occurrence of the first argument in the logged command line is masked as
         ' "[Password]", not only the first.
-        strLogString = "Command Line Arguments: " & Replace(System.Environment.CommandLine, strArgument, "[Password]")
-        LogActivity(logType, strLogString)
+        LogActivity(0, "Command Line Arguments: " & Replace(System.Environment.CommandLine, strArgument, "[Password]"))
         Dim strAction As String
         Dim strInLineArgument As String
 
@@ -461,42 +443,36 @@ Partial Public Module modInstall
                             Try
                                 SetAppPoolState(gcAppPool_EAS, "Stop")
                             Catch ex As Exception
-                                logType = 0
-                                LogActivity(logType, String.Format("Exception stopping EAS app pool. Detail: {0}", ex.ToString))
+                                LogActivity(0, String.Format("Exception stopping EAS app pool. Detail: {0}", ex.ToString))
                             End Try
                             Try
                                 SetAppPoolState("CylaTiaAppPool", "Stop")
                             Catch ex As Exception
-                                logType = 0
-                                LogActivity(logType, String.Format("Exception stopping CylaTiaAppPool app pool. Detail: {0}", ex.ToString))
+                                LogActivity(0, String.Format("Exception stopping CylaTiaAppPool app pool. Detail: {0}", ex.ToString))
                             End Try
 
                         Case "START"
                             Try
                                 SetAppPoolState(gcAppPool_EAS, "Start")
                             Catch ex As Exception
-                                logType = 0
-                                LogActivity(logType, String.Format("Exception starting EAS app pool. Detail: {0}", ex.ToString))
+                                LogActivity(0, String.Format("Exception starting EAS app pool. Detail: {0}", ex.ToString))
                             End Try
                             Try
                                 SetAppPoolState("CylaTiaAppPool", "Start")
                             Catch ex As Exception
-                                logType = 0
-                                LogActivity(logType, String.Format("Exception starting CylaTiaAppPool app pool. Detail: {0}", ex.ToString))
+                                LogActivity(0, String.Format("Exception starting CylaTiaAppPool app pool. Detail: {0}", ex.ToString))
                             End Try
 
                     End Select
             End Select
         Catch ex As Exception
-            logType = 0
             ' {1} is the module and {2} is the type, so "component" shows the type and "action"
             ' shows the module.
-            LogActivity(logType, String.Format("Exception during installation procedure for component {2} action {1}. Detail: {0}", ex.ToString, strModule, strType))
+            LogActivity(0, String.Format("Exception during installation procedure for component {2} action {1}. Detail: {0}", ex.ToString, strModule, strType))
         End Try
 
-        logType = 0
         ' Logged even after an exception, because the catch above only logs.
-        LogActivity(logType, "Finished installation procedure on " & FormatDateTime(Now(), DateFormat.LongDate) & " at " & FormatDateTime(Now(), DateFormat.LongTime))
+        LogActivity(0, "Finished installation procedure on " & FormatDateTime(Now(), DateFormat.LongDate) & " at " & FormatDateTime(Now(), DateFormat.LongTime))
         End
     End Sub
 End Module
