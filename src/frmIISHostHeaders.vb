@@ -9,7 +9,7 @@ Friend Class frmIISHostHeaders
 	Private Sub CmdAdd_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles CmdAdd.Click
         frmIISHostHeader.MEAppName = MEAppName
         frmIISHostHeader.Port = "80"
-        frmIISHostHeader.FormMode = MeeformMode.Add
+        frmIISHostHeader.FormMode = MEFormMode.Add
 		frmIISHostHeader.ShowDialog()
         ' The list is reloaded only when the dialog reports success, so a cancelled add leaves it
         ' unchanged.
@@ -34,7 +34,7 @@ Friend Class frmIISHostHeaders
         ' Round-trips the port text through an integer, which throws if the cell is not numeric.
         frmIISHostHeader.Port = CStr(CInt(lvHosts.FocusedItem.SubItems(2).Text))
         frmIISHostHeader.MEAppName = MEAppName
-        frmIISHostHeader.FormMode = If(eventSender Is lvHosts, MeeformMode.Edit, MeeformMode.Delete)
+        frmIISHostHeader.FormMode = If(eventSender Is lvHosts, MEFormMode.Edit, MEFormMode.Delete)
 
 		'User wants to edit or delete the selected item
 		frmIISHostHeader.ShowDialog()

@@ -24,7 +24,7 @@ Friend Class frmSelectWeb
                 If iis.Sites.Values.Count > 0 Then
                     For Each currentServer In iis.Sites.Values
                         i = i + 1
-                        ' GetSiteNameByIndex parses this exact "(id) name" layout, so change both
+                        ' GetSiteIdentifierByIndex parses this exact "(id) name" layout, so change both
                         ' together.
                         ListControl.Items.Add("(" + currentServer.Identifier + ") " + (currentServer.Name))
                     Next
@@ -83,7 +83,7 @@ Friend Class frmSelectWeb
 
     End Sub
 
-    Public Function GetSiteNameByIndex(ByRef oList As ComboBox) As String
+    Public Function GetSiteIdentifierByIndex(ByRef oList As ComboBox) As String
 
         On Error Resume Next
         Dim lpos1 As Integer
@@ -99,14 +99,14 @@ Friend Class frmSelectWeb
         ' Items look like "(id) name", so this takes the text between the first "(" and first ")".
         ' For "(1) Default Web Site", lpos1 = 2 and lpos2 = 3, giving "1": the site identifier,
         ' not its name.
-        GetSiteNameByIndex = Mid(strName, lpos1, lpos2 - lpos1)
+        GetSiteIdentifierByIndex = Mid(strName, lpos1, lpos2 - lpos1)
 
 
     End Function
 
     Private Sub CmdOK_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles CmdOK.Click
 
-        gCurrentWebSiteIdentifier = GetSiteNameByIndex(lstWebServers)
+        gCurrentWebSiteIdentifier = GetSiteIdentifierByIndex(lstWebServers)
 
         ' Stored as the CheckState number, 1 for checked, which the load handler tests.
         glngVDConfig = chkConfigureVD.CheckState

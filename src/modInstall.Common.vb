@@ -307,7 +307,7 @@ Partial Public Module modInstall
                 aspNetEnv = LoadASPNetGlobalDefaultsFromAppPool("CylaTiaAppPool", "v2.0.50727", "")
                 Dim iMajorVersion As Long = aspNetEnv.GetMajorVersionNumber()
                 Dim useFeature As String = Nothing
-                Dim useNet3O As Boolean = False
+                Dim useNet30 As Boolean = False
                 Dim returnCode As Integer = 0
                 ' A major version of 0 or less enables nothing and leaves returnCode at 0.
                 ' EnableASPNET below still runs.
@@ -320,23 +320,23 @@ Partial Public Module modInstall
                             useFeature = "IIS-ASPNET45"
                         End If
                     ElseIf (iMajorVersion = 2) Then
-                        useNet3O = True
+                        useNet30 = True
                     End If
 
                     ' If a valid framework was found/installed, enable that
-                    Dim iType As Integer = GetRegistryLong("SOFTWARE\Microsoft\InetStp", "MajorVersion", 3)
-                    Dim dismSource As String = "/Online /NoRestart"
+                    Dim iIISMajor As Integer = GetRegistryLong("SOFTWARE\Microsoft\InetStp", "MajorVersion", 3)
+                    Dim dismArguments As String = "/Online /NoRestart"
                     ' With UI hidden and an IIS major version of 8, this gives "/Online /NoRestart
                     ' /Quiet /All /LimitAccess".
-                    If Not bShowUIAndForceSettings Then dismSource += " /Quiet"
-                    If iType >= 8 Then dismSource += " /All /LimitAccess"
+                    If Not bShowUIAndForceSettings Then dismArguments += " /Quiet"
+                    If iIISMajor >= 8 Then dismArguments += " /All /LimitAccess"
 
-                    If Not String.IsNullOrEmpty(useFeature) Then returnCode = EnableWindowsFeature(useFeature, dismSource)
+                    If Not String.IsNullOrEmpty(useFeature) Then returnCode = EnableWindowsFeature(useFeature, dismArguments)
 
-                    If Not IsNet35Installed() AndAlso iType < 8 Then
+                    If Not IsNet35Installed() AndAlso iIISMajor < 8 Then
                         ' This overwrites any code from the ASP.NET 4.5 feature call, so a failure
                         ' there alone does not reach the fallback below.
-                        returnCode = EnableWindowsFeature("NetFx3", dismSource)
+                        returnCode = EnableWindowsFeature("NetFx3", dismArguments)
                     End If
                 Else
                     LogActivity(0, "Unable to verify or enable NetFx feature. NET Version: " & aspNetEnv.ASPNetSiteFrameworkVersion)
@@ -351,7 +351,7 @@ Partial Public Module modInstall
                     EnableFrameworkVersionExtension(aspNetEnv.ASPNetSiteFrameworkVersion, aspNetEnv.ASPNetSiteFrameworkPlatform)
                 End If
 
-                EnableASPNET(useNet3O, bShowUIAndForceSettings)
+                EnableASPNET(useNet30, bShowUIAndForceSettings)
             Else
                 ' The app pool is checked again here, so this line is logged only when the pool
                 ' exists.

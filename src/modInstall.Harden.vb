@@ -28,12 +28,12 @@ Partial Public Module modInstall
 
         Dim ServicePolicy As String
         Dim ServicePolicyWasSoft As Boolean = False
-        Dim ConfigDirectory As String
+        Dim DataDirectory As String
         Dim WC3LogDirectory As String
-        Dim WC3WebDirectory As String
+        Dim serviceLogDirectory As String
         Dim bIntegrated As Boolean
-        Dim windowsRoot As String
-        Dim task As String
+        Dim ldapDirectory As String
+        Dim volumeRoot As String
         Dim rootDirectory As String
 
         SetLogFileName("MELockdown.log")
@@ -47,9 +47,9 @@ Partial Public Module modInstall
         Dim DataDirectoryInfo As DirectoryInfo
         Dim bClusterConfigured As Boolean
         Dim sWarning As String
-        Dim strDataRoot As String
-        strDataRoot = System.Environment.MachineName
-        DataDirectoryInfo = New DirectoryInfo("\\" & strDataRoot & "\MAILENABLE$")
+        Dim strServerName As String
+        strServerName = System.Environment.MachineName
+        DataDirectoryInfo = New DirectoryInfo("\\" & strServerName & "\MAILENABLE$")
         bClusterConfigured = False
         ' The hidden MAILENABLE$ share on this machine counts as clustered only when it holds at
         ' least one file or folder. An empty share does not trigger the warning.
@@ -140,21 +140,21 @@ Partial Public Module modInstall
         End If
 
         rootDirectory = GetConnectorRootDirectory()
-        ConfigDirectory = GetDataDirectory()
+        DataDirectory = GetDataDirectory()
 
 
         If Len(rootDirectory) > 0 Then
             ' Only the first character forms the volume root, e.g. "D:\MailEnable\Queues" gives
             ' "D:\". Every log, config and BadMail grant in this block depends on the connector
             ' root's volume being NTFS.
-            task = Left(rootDirectory, 1) & ":\"
-            If IsNTFS(task) Then
+            volumeRoot = Left(rootDirectory, 1) & ":\"
+            If IsNTFS(volumeRoot) Then
                 BeginActivity("Setting NTFS file permissions")
                 ShowActivity("MailEnable setup is now setting file and directory permissions on your message queues.", "Please Wait ...")
                 GrantOwnerAccess(rootDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
                 EndActivity()
                 ShowActivity("MailEnable setup is now setting file and directory permissions on your logging directories.", "Please Wait ...")
-                GrantOwnerAccess(ConfigDirectory & "\Logging", OwnerAccount, bForcePermissionReset, False, True, True)
+                GrantOwnerAccess(DataDirectory & "\Logging", OwnerAccount, bForcePermissionReset, False, True, True)
                 EndActivity()
 
                 ' Grant access to the W3C log directory
@@ -169,44 +169,44 @@ Partial Public Module modInstall
                 End If
 
                 ' set SMTP logging permissions
-                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Connectors\SMTP", "Activity Log Directory", 0)
-                GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
+                serviceLogDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Connectors\SMTP", "Activity Log Directory", 0)
+                GrantOwnerAccess(serviceLogDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
-                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Connectors\SMTP", "Debug Log File Directory", 0)
-                GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
+                serviceLogDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Connectors\SMTP", "Debug Log File Directory", 0)
+                GrantOwnerAccess(serviceLogDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
-                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Connectors\SMTP", "W3C Logging Directory", 0)
-                GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
+                serviceLogDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Connectors\SMTP", "W3C Logging Directory", 0)
+                GrantOwnerAccess(serviceLogDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
                 ' set HTTPMail logging permissions
-                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\HTTPMail", "Activity Log Directory", 0)
-                GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
+                serviceLogDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\HTTPMail", "Activity Log Directory", 0)
+                GrantOwnerAccess(serviceLogDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
-                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\HTTPMail", "Debug Log File Directory", 0)
-                GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
+                serviceLogDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\HTTPMail", "Debug Log File Directory", 0)
+                GrantOwnerAccess(serviceLogDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
-                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\HTTPMail", "W3C Logging Directory", 0)
-                GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
+                serviceLogDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\HTTPMail", "W3C Logging Directory", 0)
+                GrantOwnerAccess(serviceLogDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
                 ' set IMAP logging permissions
-                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\IMAP", "Activity Log Directory", 0)
-                GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
+                serviceLogDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\IMAP", "Activity Log Directory", 0)
+                GrantOwnerAccess(serviceLogDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
-                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\IMAP", "Debug Log File Directory", 0)
-                GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
+                serviceLogDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\IMAP", "Debug Log File Directory", 0)
+                GrantOwnerAccess(serviceLogDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
-                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\IMAP", "W3C Logging Directory", 0)
-                GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
+                serviceLogDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\IMAP", "W3C Logging Directory", 0)
+                GrantOwnerAccess(serviceLogDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
                 ' set POP logging permissions
-                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\POP", "Activity Log Directory", 0)
-                GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
+                serviceLogDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\POP", "Activity Log Directory", 0)
+                GrantOwnerAccess(serviceLogDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
-                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\POP", "Debug Log File Directory", 0)
-                GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
+                serviceLogDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\POP", "Debug Log File Directory", 0)
+                GrantOwnerAccess(serviceLogDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
-                WC3WebDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\POP", "W3C Logging Directory", 0)
-                GrantOwnerAccess(WC3WebDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
+                serviceLogDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\POP", "W3C Logging Directory", 0)
+                GrantOwnerAccess(serviceLogDirectory, OwnerAccount, bForcePermissionReset, False, True, True)
 
                 ShowActivity("MailEnable setup is now setting file and directory permissions on your configuration directory.", "Please Wait ...")
                 GrantOwnerAccess(GetMailConfigDirectory(), OwnerAccount, bForcePermissionReset, False, True, True)
@@ -231,10 +231,10 @@ Partial Public Module modInstall
             GrantSystemRegistryAccess(OwnerAccount, bForcePermissionReset)
         End If
 
-        If Len(ConfigDirectory) > 0 Then
+        If Len(DataDirectory) > 0 Then
 
-            task = Left(ConfigDirectory, 1) & ":\"
-            If IsNTFS(task) Then
+            volumeRoot = Left(DataDirectory, 1) & ":\"
+            If IsNTFS(volumeRoot) Then
                 BeginActivity("Setting NTFS file permissions")
 
                 If bForcePermissionReset Then
@@ -261,15 +261,15 @@ Partial Public Module modInstall
             End If
         End If
 
-        task = Left(GetApplicationDirectory(""), 1) & ":\"
+        volumeRoot = Left(GetApplicationDirectory(""), 1) & ":\"
 
-        If IsNTFS(task) Then
+        If IsNTFS(volumeRoot) Then
             ShowActivity("MailEnable setup is now setting file and directory permissions on your MailEnable BIN directory.", "Please Wait ...")
             GrantDirectoryOwnerReadAccess(GetApplicationDirectory(""), OwnerAccount, bForcePermissionReset)
 
-            windowsRoot = GetRegistryString("SOFTWARE\CylaTia\CylaTia", "Program Directory", 0) + "\LDAP"
-            If System.IO.Directory.Exists(windowsRoot) Then
-                GrantDirectoryOwnerReadAccess(windowsRoot, OwnerAccount, bForcePermissionReset)
+            ldapDirectory = GetRegistryString("SOFTWARE\CylaTia\CylaTia", "Program Directory", 0) + "\LDAP"
+            If System.IO.Directory.Exists(ldapDirectory) Then
+                GrantDirectoryOwnerReadAccess(ldapDirectory, OwnerAccount, bForcePermissionReset)
             End If
 
             ' BIN64 is the application directory with "64" appended, e.g. "...\BIN" gives
@@ -435,7 +435,7 @@ Partial Public Module modInstall
     End Function
 
     Public Function GetNativeSystemDirectory() As String
-        Dim installDirectory As New DirectoryInfo(GetSystemDirectory())
+        Dim systemDirectory As New DirectoryInfo(GetSystemDirectory())
 
         ' A 4-byte IntPtr means a 32-bit process. On 32-bit Windows no Sysnative folder exists, so
         ' System32 is kept.
@@ -443,16 +443,16 @@ Partial Public Module modInstall
             ' We're running on some flavor of 32-bit
             ' If we're running on Windows x64, then the native system directory is under 'Sysnative',
             ' whatever you get with Environment.GetFolderPath() after replacing "System32" with "Sysnative".
-            Dim sysNative As New DirectoryInfo(Replace(installDirectory.FullName, "System32", "Sysnative", 1, -1, CompareMethod.Text))
+            Dim sysNative As New DirectoryInfo(Replace(systemDirectory.FullName, "System32", "Sysnative", 1, -1, CompareMethod.Text))
 
             ' Replace is case-insensitive, e.g. "C:\Windows\system32" becomes
             ' "C:\Windows\Sysnative".
             If sysNative.Exists Then
-                installDirectory = sysNative
+                systemDirectory = sysNative
             End If
         End If
 
-        Return installDirectory.FullName
+        Return systemDirectory.FullName
     End Function
 
     Public Function EnableWindowsFeature(ByVal FeatureName As String, ByVal Options As String) As Integer

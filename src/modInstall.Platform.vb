@@ -238,8 +238,8 @@ Partial Public Module modInstall
                     LogActivity(0, "Exception setting permissions on inetsrv\config\redirection.config")
                 End Try
                 Try
-                    Dim sRedirectFile As String = sConfig & "\applicationHost.config"
-                    GrantOwnerAccess(sRedirectFile, sUser, bForcePermissionReset, False, True, False)
+                    Dim sHostConfigFile As String = sConfig & "\applicationHost.config"
+                    GrantOwnerAccess(sHostConfigFile, sUser, bForcePermissionReset, False, True, False)
                 Catch ex As Exception
                     LogActivity(0, "Exception setting permissions on inetsrv\config\applicationHost.config")
                 End Try

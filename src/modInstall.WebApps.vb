@@ -86,7 +86,7 @@ Partial Public Module modInstall
          appData = New WebAppData()
       End If
 
-      Dim b As Integer = 1
+      Dim lngResult As Integer = 1
       ' Matching is case-insensitive. An unknown name returns 0 and leaves every field of appData
       ' unset.
       If UCase(WebApp) = "WEBMAIL" Then
@@ -110,10 +110,10 @@ Partial Public Module modInstall
          appData.DotNetFolder = "NetProtocol"
          appData.WebRoot = gcs_NetProtocol
       Else
-         b = 0
+         lngResult = 0
       End If
 
-      Return b
+      Return lngResult
 
    End Function
 
@@ -181,7 +181,7 @@ Partial Public Module modInstall
          Exit Sub
       End If
 
-      Dim ws As String
+      Dim strWebConfigFile As String
       Dim ApplicationDir As String
       Dim DotNetFolder As String
       Dim bSilentInstall As Boolean
@@ -376,8 +376,8 @@ Partial Public Module modInstall
             ShowActivity("MailEnable setup is now installing " & appData.Name & ".", "Please Wait ...")
          End If
 
-         ws = GetWebConfigPath(appData.Name)
-         SetWebConfigIdentity(ws, appData.Name)
+         strWebConfigFile = GetWebConfigPath(appData.Name)
+         SetWebConfigIdentity(strWebConfigFile, appData.Name)
 
          If FileExists(ApplicationDir & DotNetFolder & "\web.config") Then
             rValue = GrantOwnerAccess(ApplicationDir & DotNetFolder & "\web.config", strASPNETIdentity, bForcePermissionReset, False, True, False)
@@ -487,7 +487,7 @@ Partial Public Module modInstall
 
          If UCase(WebApp) = "PROTOCOLS" Then
             ' // Support mapping of IIS global 404 handler to protocol handler for pickup of .pro file extensions.
-            SetFrameworkVersionForProtocolsHandler(ws, AspNetEnv.ASPNetSiteFrameworkVersion)
+            SetFrameworkVersionForProtocolsHandler(strWebConfigFile, AspNetEnv.ASPNetSiteFrameworkVersion)
          End If
 
          '\\  Set default document to default.aspx.

@@ -2,7 +2,7 @@ Imports CylaTia.Administration.Web.Servers
 
 Namespace Global.CylaTia.Installation
 
-    Public Enum MeeformMode
+    Public Enum MEFormMode
         Add = 0
         Edit = 1
         Delete = 2
