@@ -83,9 +83,9 @@ Partial Public Module modInstall
         Dim strText As String = ""
         Dim strFileName As String = ""
         Dim strFileText As String = ""
-        Dim strTempText As String = ""
+        Dim strNewLine As String = ""
         Dim strLine As String = ""
-        Dim bin As Integer = 0
+        Dim intFile As Integer = 0
         UpgradeMode = False
 
         Dim commandArguments As String()
@@ -118,18 +118,18 @@ Partial Public Module modInstall
             ' Expects "path::line", for example "/INSLINE C:\setup\list.tab::ENTRY". The first
             ' item is the list file and the second is the line to add.
             strFileName = GetListItem(strText, "::", 1)
-            strTempText = GetListItem(strText, "::", 2)
+            strNewLine = GetListItem(strText, "::", 2)
 
             Try
-                bin = FreeFile()
-                FileOpen(bin, strFileName, OpenMode.Input)
+                intFile = FreeFile()
+                FileOpen(intFile, strFileName, OpenMode.Input)
 
                 ' Keeps every non-empty line except copies of the new line, compared
                 ' case-insensitively, so the entry appears once and blank lines are dropped.
-                Do While Not EOF(bin)
-                    strLine = LineInput(bin)
+                Do While Not EOF(intFile)
+                    strLine = LineInput(intFile)
                     If strLine.Length > 0 Then
-                        If UCase(strLine) <> UCase(strTempText) Then
+                        If UCase(strLine) <> UCase(strNewLine) Then
                             If strFileText.Length = 0 Then
                                 strFileText = strLine
                             Else
@@ -138,7 +138,7 @@ Partial Public Module modInstall
                         End If
                     End If
                 Loop
-                FileClose(bin)
+                FileClose(intFile)
             Catch ex As Exception
             End Try
 
@@ -157,22 +157,22 @@ Partial Public Module modInstall
             End Try
 
             Try
-                bin = FreeFile()
-                FileOpen(bin, strFileName, OpenMode.Output)
+                intFile = FreeFile()
+                FileOpen(intFile, strFileName, OpenMode.Output)
 
                 If strFileText.Length = 0 Then
-                    Print(bin, strTempText)
+                    Print(intFile, strNewLine)
                 Else
                     ' A separator is added only when the kept text does not already end in a line
                     ' break. Print writes no trailing newline.
                     If Right(strFileText, 1) = ControlChars.Cr Or Right(strFileText, 1) = ControlChars.Lf Then
-                        Print(bin, strFileText & strTempText)
+                        Print(intFile, strFileText & strNewLine)
                     Else
-                        Print(bin, strFileText & vbCrLf & strTempText)
+                        Print(intFile, strFileText & vbCrLf & strNewLine)
                     End If
                 End If
 
-                FileClose(bin)
+                FileClose(intFile)
                 ' The backup is deleted only after a successful write. If the write throws, the
                 ' .BIF copy is left in place.
                 System.IO.File.Delete(Replace(strFileName, ".TAB", ".BIF", 1, -1, CompareMethod.Text))
