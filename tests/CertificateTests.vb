@@ -2,8 +2,8 @@ Imports System.Security.Cryptography.X509Certificates
 Imports System.Xml.Linq
 
 ''' <summary>
-''' The self-signed certificate (G9, C2), the protocol platform with its DNS zone and
-''' autodiscovery (C9), and the rules they rest on.
+''' The self-signed certificate, the protocol platform with its DNS zone and
+''' autodiscovery, and the rules they rest on.
 ''' </summary>
 Public Class CertificateTests
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 7: the maintenance jobs (blocking files, configuration repair, MMC registration, patches,
+''' The maintenance jobs (blocking files, configuration repair, MMC registration, patches,
 ''' removal) on the stand-in machine, and the rules they rest on.
 ''' </summary>
 Public Class MaintenanceTests
@@ -43,7 +43,7 @@ Public Class MaintenanceTests
         Return ProductPath("Data", "Config", name)
     End Function
 
-    ' G3: "4. Re-Register Administration (MMC) Components".
+    ' "4. Re-Register Administration (MMC) Components".
     <Fact>
     Public Sub MainWindowReRegistersAdminComponents()
         TestMachine.Fresh()
@@ -53,7 +53,7 @@ Public Class MaintenanceTests
         Assert.Contains("Removed stale MMC registration", ReadLog())
     End Sub
 
-    ' G4: "8. Clear System Blocking Files".
+    ' "8. Clear System Blocking Files".
     <Fact>
     Public Sub MainWindowClearsBlockingFiles()
         TestMachine.Fresh()
@@ -67,7 +67,7 @@ Public Class MaintenanceTests
         Assert.True(File.Exists(ProductPath("Data", "Spam", "X.BLKX")))
     End Sub
 
-    ' G5: "9. Repair Configuration Files": the .BIF beside a missing or an empty .TAB becomes the
+    ' "9. Repair Configuration Files": the .BIF beside a missing or an empty .TAB becomes the
     ' list; the .BIF beside a whole list is left alone, and so is that list.
     <Fact>
     Public Sub MainWindowRepairsBrokenRewrites()
@@ -89,7 +89,7 @@ Public Class MaintenanceTests
         Assert.Contains("Configuration files repaired: 3", ReadLog())
     End Sub
 
-    ' C12: MMCREG registers each MEAdmin*.DLL (no other DLL), MMCDEREG removes those, MMC also
+    ' MMCREG registers each MEAdmin*.DLL (no other DLL), MMCDEREG removes those, MMC also
     ' drops the registration whose DLL is gone.
     <Fact>
     Public Sub CommandLineMMCRegistration()
@@ -103,7 +103,7 @@ Public Class MaintenanceTests
         Assert.Contains("Finished installation procedure on ", ReadLog())
     End Sub
 
-    ' C10: AV and ANTISPAM recreate the missing settings with their defaults and keep the ones set.
+    ' AV and ANTISPAM recreate the missing settings with their defaults and keep the ones set.
     <Fact>
     Public Sub CommandLineRestoresAntivirusAndAntispamSettings()
         TestMachine.Fresh()
@@ -118,7 +118,7 @@ Public Class MaintenanceTests
         Assert.Contains("Restored SOFTWARE\CylaTia\CylaTia\AntiSpam\Greylisting Enabled = 0", ReadLog())
     End Sub
 
-    ' C10: GREYLIST-EXCEPTIONS keeps the list's own lines, adds this machine's addresses once
+    ' GREYLIST-EXCEPTIONS keeps the list's own lines, adds this machine's addresses once
     ' (blank lines dropped, a second run adds nothing) and leaves no .BIF.
     <Fact>
     Public Sub CommandLineWritesGreylistExceptions()
@@ -135,7 +135,7 @@ Public Class MaintenanceTests
         Assert.False(File.Exists(Config("GREYLIST-EXCEPTIONS.BIF")))
     End Sub
 
-    ' C6: GENERAL deletes the AppointmentList.* and ContactForms.* forms only; icacls is not here
+    ' GENERAL deletes the AppointmentList.* and ContactForms.* forms only; icacls is not here
     ' and its failure is caught.
     <Fact>
     Public Sub CommandLineGeneralDeletesOldForms()
@@ -147,7 +147,7 @@ Public Class MaintenanceTests
         Assert.Contains("Finished installation procedure on ", ReadLog())
     End Sub
 
-    ' C5: STANDARD runs InstallCommon (issue 4), then ApplyPatches.
+    ' STANDARD runs InstallCommon, then ApplyPatches.
     <Fact>
     Public Sub CommandLineStandardAppliesPatches()
         TestMachine.Fresh()
@@ -160,7 +160,7 @@ Public Class MaintenanceTests
         Assert.Contains("Patches applied", log)
     End Sub
 
-    ' C10: REMOVE takes off the web directories on their stored sites, their SiteIds, the sites the
+    ' REMOVE takes off the web directories on their stored sites, their SiteIds, the sites the
     ' installs made and both app pools (MEStats from the WebStats key that its install writes); a web
     ' directory whose SiteId is not stored (MEMobile here) stays, and a second REMOVE changes nothing.
     <Fact>

@@ -1,7 +1,7 @@
 Imports CylaTia.StandIns
 
 ''' <summary>
-''' Accounts, rights, permissions and service logons (issue 4): the main window's jobs driven
+''' Accounts, rights, permissions and service logons: the main window's jobs driven
 ''' in-process on its default instance, the command-line jobs run as LanreFen.exe; the results are
 ''' read back from the security stand-in's state file, the registry and the logs.
 ''' </summary>

@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 Imports CylaTia.Administration.Web.Servers
 
 ''' <summary>
-''' Issue 5: the web jobs on the IIS stand-in (applicationHost.config), the host headers dialogs,
+''' The web jobs on the IIS stand-in (applicationHost.config), the host headers dialogs,
 ''' and the rules they rest on.
 ''' </summary>
 Public Class WebTests
@@ -124,7 +124,7 @@ Public Class WebTests
         Return Function(f) TypeOf f Is LanreFen.frmIISHostHeaders
     End Function
 
-    ' G2: "2. Web application reconfigure" (needs issue 4's accounts and issue 6's protocol platform).
+    ' "2. Web application reconfigure".
     <Fact>
     Public Sub MainWindowReconfiguresWebApplications()
         TestMachine.Fresh()
@@ -154,7 +154,7 @@ Public Class WebTests
         Assert.Equal("1", ProductValue("Services\WebAdmin", "SiteId"))
     End Sub
 
-    ' G8: "13. Set .NET Framework version": Cancel changes nothing, Apply sets the chosen version.
+    ' "13. Set .NET Framework version": Cancel changes nothing, Apply sets the chosen version.
     <Fact>
     Public Sub MainWindowSetsFrameworkVersion()
         TestMachine.Fresh()
@@ -185,7 +185,7 @@ Public Class WebTests
         Assert.Equal("v2.0.50727", WebDir("CylaTia Protocols", "/").FrameworkVersion)
     End Sub
 
-    ' C8 with /S: the default site, no dialog; the SiteId is the default site's (needs issue 4).
+    ' The web jobs with /S: the default site, no dialog; the SiteId is the default site's.
     <Fact>
     Public Sub SilentWebInstallsUseTheDefaultSite()
         TestMachine.Fresh()
@@ -207,8 +207,8 @@ Public Class WebTests
         Assert.Equal("IME_USER", WebDir("CylaTia Admin", "/").AnonymousUserName)
     End Sub
 
-    ' C8 without /S (NETWEBMAIL): Escape in the site dialog cancels; then it picks site 2, then the
-    ' host headers dialog (needs issue 4).
+    ' Without /S (NETWEBMAIL): Escape in the site dialog cancels; then it picks site 2, then the
+    ' host headers dialog.
     <Fact>
     Public Sub InteractiveWebMailInstallAsksForTheSite()
         TestMachine.Fresh()
@@ -306,7 +306,7 @@ Public Class WebTests
         Assert.Equal({"webmail:80"}, Hosts("CylaTia WebMail"))
     End Sub
 
-    ' C4: WEBMAIL /U with no SiteId falls back to the default site; WEBADMIN /U uses its SiteId.
+    ' WEBMAIL /U with no SiteId falls back to the default site; WEBADMIN /U uses its SiteId.
     <Fact>
     Public Sub UninstallRemovesWebDirectoryAndSiteId()
         TestMachine.Fresh()
@@ -321,7 +321,7 @@ Public Class WebTests
         Assert.Contains("Removed web directory MEAdmin from web site 2", ReadLog())
     End Sub
 
-     ' C3: x /AUTO /S over the seeded list (needs issue 4, 6 and 7 for COMMON, NETPROTOCOL and MMC).
+    ' x /AUTO /S over the seeded list.
     <Fact>
     Public Sub AutoInstallsTheListedWebApplications()
         TestMachine.Fresh()
@@ -332,7 +332,7 @@ Public Class WebTests
         Assert.Contains("END INSTALLATION - PROTOCOL", ReadLog())
     End Sub
 
-    ' C7: ASPNET registers the framework with IIS, after which CHECKENV finds ASP.NET available.
+    ' ASPNET registers the framework with IIS, after which CHECKENV finds ASP.NET available.
     <Fact>
     Public Sub AspNetSetsUpTheFrameworkAndCheckEnvFindsIt()
         TestMachine.Fresh()
@@ -347,7 +347,7 @@ Public Class WebTests
         Assert.Contains("[Password] CHECKENV" & vbCrLf, ReadLog())
     End Sub
 
-    ' C11: SETVDIRS points the directories at their folders; SETNETVERSION sets the given version.
+    ' SETVDIRS points the directories at their folders; SETNETVERSION sets the given version.
     <Fact>
     Public Sub SetVDirsAndSetNetVersion()
         TestMachine.Fresh()
@@ -361,7 +361,7 @@ Public Class WebTests
         Assert.Equal("v2.0.50727", WebDir("CylaTia Protocols", "/MEAdmin").FrameworkVersion)
     End Sub
 
-    ' C13: STOP and START the two app pools.
+    ' STOP and START the two app pools.
     <Fact>
     Public Sub StopAndStartTheAppPools()
         TestMachine.Fresh()
