@@ -66,7 +66,7 @@ Namespace Global.CylaTia.Installation
                     If ValueType = REG_DWORD Then
                         key.SetValue(ValueName, CInt(Val(Data)), RegistryValueKind.DWord)
                     Else
-                        key.SetValue(ValueName, CStr(Data), RegistryValueKind.String)
+                        key.SetValue(ValueName, Data, RegistryValueKind.String)
                     End If
                 End Using
             End Using
