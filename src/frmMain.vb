@@ -417,7 +417,4 @@ Friend Class frmMain
 
     End Sub
 
-    Private Sub CmdExecute_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CmdExecute.Click
-
-    End Sub
 End Class
