@@ -30,7 +30,7 @@ Partial Friend Class frmIISHostHeader
 
     Private Sub CmdOK_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles CmdOK.Click
 
-        ' Result is 0 again when port validation exits early; the form then stays open.
+        ' Result is Failure again when port validation exits early; the form then stays open.
         Result = MEresult.Success
 
         ' IPAddress is replaced from the combo, so Edit and Delete find the binding by the address
@@ -52,7 +52,7 @@ Partial Friend Class frmIISHostHeader
         ' integer string or this throws.
         Dim iOldPort As Integer = Integer.Parse(Me.Port)
 
-        ' With no configurable web server the form closes with Result 1 and nothing saved.
+        ' With no configurable web server the form closes with Result Success and nothing saved.
         If ConfigurableWebServerIsAvailable() Then
             Try
                 Using iisManager As IWebServerManager = GetWebServerManagerFactory().InstantiateManager()

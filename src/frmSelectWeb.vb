@@ -97,8 +97,7 @@ Friend Class frmSelectWeb
         lpos1 = InStr(1, strName, "(") + 1
         lpos2 = InStr(1, strName, ")")
         ' Items look like "(id) name", so this takes the text between the first "(" and first ")".
-        ' For "(1) Default Web Site", lpos1 = 2 and lpos2 = 3, giving "1": the site identifier,
-        ' not its name.
+        ' For "(1) Default Web Site", lpos1 = 2 and lpos2 = 3, giving "1", the site identifier.
         GetSiteIdentifierByIndex = Mid(strName, lpos1, lpos2 - lpos1)
 
 
